@@ -28,7 +28,7 @@ namespace BlueStart {
             Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = PerformExampleMeasurement();
             // The user is prompted to press Return only on failure; a successful run exits
             // straight after the measurement loop ends.
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 ReportStatus(status);
                 System.Console.WriteLine("Press Return key to exit program.");
                 System.Console.ReadLine();
@@ -43,7 +43,7 @@ namespace BlueStart {
         // The function performs example measurements on the DUT
         private static Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode PerformExampleMeasurement() {
             Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = ConnectToTestSet();
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 return status;
             }
 
@@ -52,8 +52,8 @@ namespace BlueStart {
             SetUpEventHandling();
 
             status = SetUpBluetoothProfileConfiguration();
-            // Comparing with 0 here is the same test as comparing with eNoErr elsewhere, which
-            // means eNoErr has the value 0.
+            // Comparing with 0 here is the same test as comparing with Success elsewhere, which
+            // means Success has the value 0.
             if (status != 0) {
                 return status;
             }
@@ -123,7 +123,7 @@ namespace BlueStart {
             string msg;
             uint numberOfTestSets = default;
             uint sysErr = default;
-            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr;
+            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success;
 
             System.Console.WriteLine("Establishing USB connection to test set:");
 
@@ -146,7 +146,7 @@ namespace BlueStart {
                 System.Console.WriteLine("msg: {0}", msg);
             }
 
-            // If no test set is found, instrument stays null and eFailedToConnect is returned.
+            // If no test set is found, instrument stays null and TestSetNotFound is returned.
             // This stops PerformExampleMeasurement before any call that uses instrument.
             if (numberOfTestSets > 0) {
                 System.Console.WriteLine("Connecting to test set:");
@@ -163,14 +163,14 @@ namespace BlueStart {
                 System.Console.WriteLine("Current test set state: " + testSetState.ToString() + "\r\n");
             }
             else {
-                status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eFailedToConnect;
+                status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.TestSetNotFound;
             }
             return status;
         }
 
         // The function sets up the test set's Bluetooth profile configuration
         private static Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode SetUpBluetoothProfileConfiguration() {
-            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr;
+            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success;
 
             // Get the initial profile configuration
             instrument.GetBluetoothProfile(ref bluetoothProfileConfiguration);
@@ -178,9 +178,9 @@ namespace BlueStart {
             // Implement the configuration
             var invalidSettingsInfo = new System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.InvalidSettingInfo>();
             // The Set calls fill invalidSettingsInfo with the settings that were rejected, and
-            // these are printed only when the status is not eNoErr.
+            // these are printed only when the status is not Success.
             status = instrument.SetBluetoothProfile(bluetoothProfileConfiguration, ref invalidSettingsInfo);
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 System.Console.WriteLine("Attempted to set an invalid Bluetooth profile configuration");
                 foreach (var invalidSetting in invalidSettingsInfo) {
                     System.Console.WriteLine("Status: {0}, Setting ID: {1}, Info1: {2}, Info2: {3}", invalidSetting.status.ToString(), invalidSetting.settingId.ToString(), invalidSetting.information1, invalidSetting.information2);
@@ -203,7 +203,7 @@ namespace BlueStart {
             //  returned so we can check if the configuration was valid.
             var invalidSettingsInfo = new System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.InvalidSettingInfo>();
             Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = instrument.SetBluetoothConfiguration(bluetoothConfiguration, ref invalidSettingsInfo);
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 System.Console.WriteLine("Attempted to set an invalid Bluetooth  configuration");
                 foreach (var invalidSetting in invalidSettingsInfo) {
                     System.Console.WriteLine("Status: {0}, Setting ID: {1}, Info1: {2}, Info2: {3}", invalidSetting.status.ToString(), invalidSetting.settingId.ToString(), invalidSetting.information1, invalidSetting.information2);
@@ -218,14 +218,14 @@ namespace BlueStart {
             instrument.GetTestSetConfiguration(ref testSetConfiguration);
 
             // We are going to use the SINAD/rx tester.
-            testSetConfiguration.inputSource = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetInputSource.eRxDemodInput;
-            testSetConfiguration.monitorSource = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetMonitorSource.eRxDemodInput;
+            testSetConfiguration.inputSource = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetInputSource.Line;
+            testSetConfiguration.monitorSource = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetMonitorSource.AnalogueAudioInput;
 
             // Implement the new configuration (using this overload, the testSetSetInformation is
             //  returned so we can check if the configuration was valid.
             var invalidSettingsInfo = new System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.InvalidSettingInfo>();
             var status = instrument.SetTestSetConfiguration(testSetConfiguration, ref invalidSettingsInfo);
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 System.Console.WriteLine("Attempted to set an invalid test set configuration");
                 foreach (var invalidSetting in invalidSettingsInfo) {
                     System.Console.WriteLine("Status: {0}, Setting ID: {1}, Info1: {2}, Info2: {3}", invalidSetting.status.ToString(), invalidSetting.settingId.ToString(), invalidSetting.information1, invalidSetting.information2);
@@ -243,7 +243,7 @@ namespace BlueStart {
             measurementConfiguration.levelMeasurementEnabled = true;
 
             // Configure the multiple frequency power level measurement
-            measurementConfiguration.numericMeasurementConfiguration.resolution = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.FftResolution.eLow;
+            measurementConfiguration.numericMeasurementConfiguration.resolution = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.FftResolution.Normal;
             // The same reference frequency, 997, is set for both the level and the
             // frequency-response measurements.
             measurementConfiguration.numericMeasurementConfiguration.referenceFrequency = 997; // refer to programming manual for a set of accepted frequency references
@@ -273,7 +273,7 @@ namespace BlueStart {
             //  returned so we can check if the configuration was valid.
             var invalidSettingsInfo = new System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.InvalidSettingInfo>();
             var status = instrument.SetMeasurementConfiguration(measurementConfiguration, ref invalidSettingsInfo);
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 System.Console.WriteLine("Attempted to set an invalid measurement configuration");
                 foreach (var invalidSetting in invalidSettingsInfo) {
                     System.Console.WriteLine("Status: {0}, Setting ID: {1}, Info1: {2}, Info2: {3}", invalidSetting.status.ToString(), invalidSetting.settingId.ToString(), invalidSetting.information1, invalidSetting.information2);
@@ -284,7 +284,7 @@ namespace BlueStart {
 
         // Connects to a Bluetooth device through the simulator test set
         private static Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode ConnectToDut() {
-            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr;
+            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success;
             bool connected = true;
 
             // "connected" works as a keep-trying flag: it is cleared on a successful connection or
@@ -292,7 +292,7 @@ namespace BlueStart {
             while (connected) {
                 System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.DutBluetoothInfo> inquiryResults = null;
                 status = PerformBluetoothInquiry(ref inquiryResults);
-                if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+                if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                     return status;
                 }
                 // PerformBluetoothInquiry returns early on error, so inquiryResults is assigned
@@ -306,7 +306,7 @@ namespace BlueStart {
                     var keyInfo = System.Console.ReadKey(true);
                     if ((keyInfo.Key.Equals(System.ConsoleKey.Escape))) {
                         connected = false;
-                        status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eAbortedProgram;
+                        status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.NoBluetoothConnection;
                     }
                 }
                 else {
@@ -314,7 +314,7 @@ namespace BlueStart {
                     // ignored.
                     System.Console.WriteLine("Connecting to DUT: {0}", inquiryResults[0].address.ToString());
                     status = instrument.ConnectToDut(inquiryResults[0].address, inquiryResults[0].friendlyName);
-                    if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+                    if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                         return status;
                     }
                     System.Console.Write("Connecting ");
@@ -322,7 +322,7 @@ namespace BlueStart {
                     // The state is polled every 500 ms until it leaves eConnecting. The loop has
                     // no timeout, so if the instrument never leaves that state the program waits
                     // here indefinitely.
-                    while (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.eConnecting) {
+                    while (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.Connecting) {
                         System.Console.Write(".");
 
                         // Sleep 500mS and then check the state again.  This loop will allow the connection
@@ -334,9 +334,9 @@ namespace BlueStart {
                     // Any state other than eConnected after the wait counts as a failed attempt.
                     // The user can then stop or retry, and a retry runs a new inquiry rather than
                     // reconnecting to the same address.
-                    if (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.eConnected) {
+                    if (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.Connected) {
                         System.Console.WriteLine("Connected to DUT: {0}\r\n", inquiryResults[0].address.ToString());
-                        status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr;
+                        status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success;
                         connected = false;
                     }
                     else {
@@ -346,7 +346,7 @@ namespace BlueStart {
                         var keyInfo = System.Console.ReadKey(true);
                         if ((keyInfo.Key.Equals(System.ConsoleKey.Escape))) {
                             connected = false;
-                            status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eAbortedProgram;
+                            status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.NoBluetoothConnection;
                         }
                     }
                 }
@@ -356,11 +356,11 @@ namespace BlueStart {
 
         // Performing a Bluetooth inquiry to identify any Bluetooth devices
         private static Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode PerformBluetoothInquiry(ref System.Collections.Generic.List<Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.DutBluetoothInfo> inquiryResults) {
-            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr;
+            Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode status = Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success;
 
             // Perform the inquiry
             status = instrument.PerformInquiry();
-            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+            if (status != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                 return status;
             }
             System.Console.Write("Bluetooth inquiry in progress ");
@@ -368,7 +368,7 @@ namespace BlueStart {
             // Normally, one would wait for an event that signals that the inquiry has completed
             //  but for this simple example, we will sleep for 500mS.
 
-            while (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.eInquiry) {
+            while (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.Inquiring) {
                 System.Console.Write(".");
                 System.Threading.Thread.Sleep(500);
             }
@@ -390,7 +390,7 @@ namespace BlueStart {
                 // An error from starting a measurement ends the whole loop and is passed straight
                 // back to Main. If the user presses Esc instead, the method returns status, which
                 // is never assigned after its default value.
-                if (measStatus != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.eNoErr) {
+                if (measStatus != Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.StatusCode.Success) {
                     return measStatus;
                 }
                 else {

@@ -110,6 +110,16 @@ Friend Class ConnectionControl
 
     Public Event DutInitiatedConnectionRequest(ByVal sender As Object, ByVal e As DutInitiatedConnectionRequestEventArgs)
 
+    ''' <summary>
+    ''' Starts with empty inquiry results and history, and no DUT address.
+    ''' </summary>
+    Public Sub New(ByRef usb As UsbConnection)
+        mUsbConnection = usb
+        mInquiryResults = New List(Of DutBluetoothInfo)
+        mConnectionHistory = New List(Of DutBluetoothInfo)
+        mDutBluetoothInformation.Invalidate()
+    End Sub
+
 
     ''' -------------------------------------------------------------------------------------------------
     ''' <summary>Add the friendly name to the appropriate BD address in the inquiry results.</summary>
@@ -239,7 +249,7 @@ Friend Class ConnectionControl
     Public Function ConnectToDut(ByVal dutBluetoothAddress As BluetoothAddress, ByVal dutFriendlyName As String) As StatusCode
         ' Boot mode is checked only while a test set is connected. With no test set, this
         ' returns Success without storing or sending anything.
-        If ((mUsbConnection.Connected = True) And (CodeType(mUsbConnection.TestSetId) = FPBootUI)) Then
+        If ((mUsbConnection.Connected = True) And (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode)) Then
             Return StatusCode.TestSetInBootMode
         End If
 
@@ -268,7 +278,7 @@ Friend Class ConnectionControl
     ''' -------------------------------------------------------------------------------------------------
     Public Function DisconnectFromDut() As StatusCode
         ' With no test set connected, this returns Success without sending anything.
-        If ((mUsbConnection.Connected = True) And (CodeType(mUsbConnection.TestSetId) = FPBootUI)) Then
+        If ((mUsbConnection.Connected = True) And (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode)) Then
             Return StatusCode.TestSetInBootMode
         End If
 
@@ -288,7 +298,7 @@ Friend Class ConnectionControl
     ''' -------------------------------------------------------------------------------------------------
     Public Function PerformInquiry() As StatusCode
 
-        If ((mUsbConnection.Connected = True) And (CodeType(mUsbConnection.TestSetId) = FPBootUI)) Then
+        If ((mUsbConnection.Connected = True) And (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode)) Then
             Return StatusCode.TestSetInBootMode
         End If
 
@@ -315,7 +325,7 @@ Friend Class ConnectionControl
     ''' -------------------------------------------------------------------------------------------------
     Public Function CancelInquiry() As StatusCode
 
-        If ((mUsbConnection.Connected = True) And (CodeType(mUsbConnection.TestSetId) = FPBootUI)) Then
+        If ((mUsbConnection.Connected = True) And (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode)) Then
             Return StatusCode.TestSetInBootMode
         End If
 
@@ -342,13 +352,13 @@ Friend Class ConnectionControl
             Return StatusCode.NoTestSetConnected
         End If
 
-        If (CodeType(mUsbConnection.TestSetId) = FPBootUI) Then
+        If (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode) Then
             Return StatusCode.TestSetInBootMode
         End If
 
-        ' Commands longer than MaTCom characters are rejected before reaching the driver. A
+        ' Commands longer than AT_CMD_STR_LEN characters are rejected before reaching the driver. A
         ' Nothing command throws at the Length access.
-        If (atCommand.Length > MaTCom) Then
+        If (atCommand.Length > AT_CMD_STR_LEN) Then
             Return StatusCode.InvalidSetting
         End If
 
@@ -374,7 +384,7 @@ Friend Class ConnectionControl
             Return StatusCode.NoDutConnectionRequestReceived
         ElseIf (mUsbConnection.Connected = False) Then
             Return StatusCode.NoTestSetConnected
-        ElseIf (CodeType(mUsbConnection.TestSetId) = FPBootUI) Then
+        ElseIf (MT8855.CodeType(mUsbConnection.TestSetId) = CodeType.BootCode) Then
             Return StatusCode.TestSetInBootMode
         End If
 

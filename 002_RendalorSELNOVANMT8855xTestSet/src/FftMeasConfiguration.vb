@@ -77,7 +77,7 @@ Class FftMeasConfiguration
 
     Friend Function SendConfigToTestSet() As MT8855.StatusCode
         ' Nothing is sent unless the unit is connected and its code type is not MT8852B_YB.
-        If (mUsbConnection.Connected = False Or MT8855.CodeType(mUsbConnection.TestSetId) = Test_Sets.MT8852B_YB) Then
+        If (mUsbConnection.Connected = False Or MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             Return MT8855.StatusCode.NoTestSetConnected
         End If
         Dim config As MT8855xDriverAPI.FftMeasCfg

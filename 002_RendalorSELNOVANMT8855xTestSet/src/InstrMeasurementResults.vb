@@ -1723,7 +1723,7 @@ Friend Class InstrMeasurementResults
         ' within 32 blocks for the read loop below to stay inside it.
         ReDim rFftMeasurementResult(31)
 
-        If mUsbConnection.Connected And mUsbConnection.TestSetId.CodeType = CodeType.MT8855xDriver Then
+        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
             'make call to read results from test set
             Dim ret As Driver.MT8855xDriverAPI.UsbCmdStatusCode
             ret = Driver.MT8855xDriverAPI.ReadMeasurementData(mUsbConnection.TestSetId, _

@@ -1527,7 +1527,7 @@ Friend Class InstrTestSetConfiguration
 
             ' Send config to test set if desired
             If updateTestSet AndAlso mUsbConnection.Connected AndAlso
-            MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+            MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
                 ' Only send setting that we have.
 
                 returnCode = SendCurrentConfigurationToTestSet()
@@ -1560,7 +1560,7 @@ Friend Class InstrTestSetConfiguration
     ''' </summary>
     Public Function SendSpeakerCalToTestSet() As StatusCode
         Dim returnCode As StatusCode = StatusCode.Success
-        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
 
             ' Get speaker calibration data from file.
             Dim speakerCalData() As MT8855.CalibrationData = Nothing
@@ -1599,7 +1599,7 @@ Friend Class InstrTestSetConfiguration
     ''' </summary>
     Public Function SendMicrophoneCalToTestSet() As StatusCode
         Dim returnCode As StatusCode = StatusCode.Success
-        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
 
             ' Get microphone calibration data from file.
             Dim micCalData() As MT8855.CalibrationData = Nothing
@@ -1635,7 +1635,7 @@ Friend Class InstrTestSetConfiguration
         Dim returnCode As StatusCode = StatusCode.Success
         Dim usbStatus As UsbCmdStatusCode
 
-        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
             ' Send each setting and reset configuration if a failure occurs.
 
             Dim idx As Integer
@@ -1738,7 +1738,7 @@ Friend Class InstrTestSetConfiguration
 
             ' Send config to test set if desired
             If updateTestSet AndAlso mUsbConnection.Connected AndAlso
-            MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+            MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
                 ' Only send setting that we have.
 
                 usbStatus = Rendalor.SELNOVAN.MT8855x.Driver.MT8855xDriverAPI.SetLcdContrast(mUsbConnection.TestSetId, LcdContrast)
@@ -1758,7 +1758,7 @@ Friend Class InstrTestSetConfiguration
 
         Dim returnCode As StatusCode = StatusCode.Success
 
-        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+        If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
 
             Dim usbStatus As UsbCmdStatusCode
             ' LcdContrast is a property, so if the driver takes this argument ByRef, VB copies
@@ -1823,7 +1823,7 @@ Friend Class InstrTestSetConfiguration
         End Select
 
         ' Send selected config to test set if returnCode is Success
-        If returnCode = StatusCode.Success AndAlso (mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x) Then
+        If returnCode = StatusCode.Success AndAlso (mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77) Then
             ' Only send setting that we have
             usbStatus = SetMonitorSpkrVolume(mUsbConnection.TestSetId, CurrentMonitorSpeakerVolInstr)
             If usbStatus <> UsbCmdStatusCode.Success Then
@@ -1857,7 +1857,7 @@ Friend Class InstrTestSetConfiguration
                     ' Set config
                     LineOutLevelmV = verifiedLineOutLevelmV
 
-                    If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+                    If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
                         ' Only send setting that we have.
                         usbStatus = SetLineOutLevel(mUsbConnection.TestSetId, LineOutLevelmV)
                         If usbStatus <> UsbCmdStatusCode.Success Then
@@ -1877,7 +1877,7 @@ Friend Class InstrTestSetConfiguration
                     ' Set config
                     SpeakerVolmV = verifiedSpeakerVolmV
 
-                    If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = TestSetModelCode.MT8855x Then
+                    If mUsbConnection.Connected And MT8855.CodeType(mUsbConnection.TestSetId) = 77 Then
                         ' Only send setting that we have.
                         usbStatus = SetSpeakerOutputVolume(mUsbConnection.TestSetId, SpeakerVolmV)
                         If usbStatus <> UsbCmdStatusCode.Success Then

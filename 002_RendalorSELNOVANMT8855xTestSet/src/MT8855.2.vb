@@ -8,10 +8,6 @@ Imports Rendalor.SELNOVAN.MT8855x.Driver.MT8855xDriverAPI
 Partial Public Class MT8855
    Implements IDisposable
 
-#Region "Constants"
-   Private Const WINERR_ERROR_OPERATION_ABORTED As UInt32 = 995
-#End Region 'Constants
-
 #Region "Declarations"
 
 #End Region 'Declarations
@@ -52,7 +48,7 @@ Partial Public Class MT8855
    ''' discoveredNum is 1. With no match, the result is False and discoveredNum holds the count of
    ''' all valid entries.
    ''' </summary>
-   Private Function GetDiscoveredNumber(ByVal serialNum As String, ByRef discoveredNum As Byte) As Boolean
+   Private Shared Function GetDiscoveredNumber(ByVal serialNum As String, ByRef discoveredNum As Byte) As Boolean
       Dim found As Boolean = False
       discoveredNum = 0
       For Each testSet As DevIdInfo In mDevInfo
@@ -75,7 +71,7 @@ Partial Public Class MT8855
    ''' valid flags [False, True, False, True], discoveredNum 1 gives actualNum 3. If there are too
    ''' few valid entries, the result is False.
    ''' </summary>
-   Private Function ConvertDiscoveredToActualTestSetNumber(ByVal discoveredNum As Byte, ByRef actualNum As Byte) As Boolean
+   Private Shared Function ConvertDiscoveredToActualTestSetNumber(ByVal discoveredNum As Byte, ByRef actualNum As Byte) As Boolean
       Dim found As Boolean = False
       Dim discovered As Integer
       actualNum = 0
@@ -155,7 +151,7 @@ Partial Public Class MT8855
          Exit Sub
       End If
       ' Boot code is reported as Compatible without any version check.
-      If get_CodeType(mUsbConnection.TestSetId) = CodeType.BootCode Then
+      If MT8855.CodeType(mUsbConnection.TestSetId) = Driver.MT8855xDriverAPI.CodeType.BootCode Then
          'Test set is in boot mode so do not do more than just give initial status of compatible
          mCompatibleTestSet = TestSetCompatibilityStatus.Compatible
          Exit Sub
@@ -242,7 +238,7 @@ Partial Public Class MT8855
       Dim myVersions() As String
       Dim hasOptionControl As Boolean
 
-      If get_CodeType(mUsbConnection.TestSetId) = CodeType.BootCode Then
+      If MT8855.CodeType(mUsbConnection.TestSetId) = Driver.MT8855xDriverAPI.CodeType.BootCode Then
          hasOptionControl = False
          Return hasOptionControl
       End If
@@ -303,7 +299,7 @@ Partial Public Class MT8855
       ' TestSetId, so that ID must be a raw index into mDevInfo.
       If mUsbConnection.Connected = False Then
          Return StatusCode.Success
-      ElseIf mDevInfo(CInt(mUsbConnection.TestSetId)).codeType = CodeType.BootCode Then
+      ElseIf mDevInfo(CInt(mUsbConnection.TestSetId)).codeType = Driver.MT8855xDriverAPI.CodeType.BootCode Then
          Return StatusCode.TestSetInBootMode
       ElseIf mCompatibleTestSet <> TestSetCompatibilityStatus.Compatible Then
          Return StatusCode.IncompatibleTestSetVersion
@@ -548,7 +544,7 @@ Partial Public Class MT8855
       'Disconnection of an audio call is not instantaneous
       If disconnectionRequired AndAlso mMeasurementControl.MeasRunning Then
          'Stop Any current Bluetooth Measurements
-         systemError = StopMeasurements(mUsbConnection.TestSetId)
+         systemError = Driver.MT8855xDriverAPI.StopMeasurements(mUsbConnection.TestSetId)
          If mBluetoothConfig.BluetoothConnectionEnabled Then
             If mConnectionControl.ConnectionState = BluetoothConnectionState.ConnectedNoAudio OrElse _
                mConnectionControl.ConnectionState = BluetoothConnectionState.ConnectedWithAudio Then

@@ -673,7 +673,7 @@ Partial Public Class MT8855
         StopBackGroundWorker(False)
         ' Erasing is reported on its own 0 to 100 scale, only at the start and at the end.
         RaiseEvent ProgFlashProgress(Me, New FlashUpdateEventArgs(Serial, FlashUpdateType.BC05Erasing, 0, 100, 0, 0))
-        retVal = mManufacturingSupport.ProgramBC05(BootLoadRecordType.EraseBC05, Nothing, 0)
+        retVal = mManufacturingSupport.ProgramBC05(BootLoadRecordType.BC05ProgInit, Nothing, 0)
         ' Only TestSetCommsFailure ends the load, after the connection's failure handling
         ' runs. Any other status carries on and is overwritten by the next call.
         If retVal = StatusCode.TestSetCommsFailure Then

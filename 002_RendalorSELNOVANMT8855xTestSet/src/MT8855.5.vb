@@ -626,26 +626,29 @@ Partial Public Class MT8855
             Return MT8855.StatusCode.UnableToConnectToTestSet
         End If
 
-        ' If we are connected to a device we must've enumerated so there
-        '  is no harm in checking for an option control at this point.
-        mOptionControl.FirmwareSupportsOptionControl = TestSetHasOptionControl()
-
-        ' The connection is marked open before the compatibility and identity checks. If
-        ' either fails, the early return leaves Connected set, and DisconnectFromTestSet is
-        ' still needed before another ConnectToTestSet.
-        Me.mUsbConnection.Connected = True
+        ' The identity is read from the slot first: the option control and compatibility
+        ' checks below parse the system version that it holds.
         Me.mUsbConnection.TestSetId = actualTestSetNum
-
-        CheckTestSetCompatibility()
-
-        If Me.mCompatibleTestSet <> TestSetCompatibilityStatus.Compatible Then
-            Return MT8855.StatusCode.IncompatibleTestSetVersion
-        End If
 
         Dim identityStatus As MT8855.StatusCode = GetTestSetIdentity(mModel, mSerial, mSysVer, mArmVer, mBTVer, mBTAddr)
 
         If identityStatus <> MT8855.StatusCode.Success Then
             Return identityStatus
+        End If
+
+        ' If we are connected to a device we must've enumerated so there
+        '  is no harm in checking for an option control at this point.
+        mOptionControl.FirmwareSupportsOptionControl = TestSetHasOptionControl()
+
+        ' The connection is marked open before the compatibility check. If it fails, the
+        ' early return leaves Connected set, and DisconnectFromTestSet is still needed before
+        ' another ConnectToTestSet.
+        Me.mUsbConnection.Connected = True
+
+        CheckTestSetCompatibility()
+
+        If Me.mCompatibleTestSet <> TestSetCompatibilityStatus.Compatible Then
+            Return MT8855.StatusCode.IncompatibleTestSetVersion
         End If
 
         ' The background worker starts only after compatibility and identity have both

@@ -2,31 +2,6 @@ Imports Rendalor.SELNOVAN.MT8855x.Driver.MT8855xDriverAPI
 
 Partial Public Class MT8855
 
-#Region "Variables"
-
-    ' In milliVolts
-    Const LINE_IN_RANGE1 As Single = 4096
-    Const LINE_IN_RANGE2 As Single = 1880
-    Const LINE_IN_RANGE3 As Single = 1024
-    Const LINE_IN_RANGE5 As Single = 256
-    Const LINE_IN_RANGE7 As Single = 64
-    Const LINE_IN_RANGE9 As Single = 16
-
-    ' In milliVolts
-    Const MIC_RANGE1 As Single = 200
-    ''' <summary>
-    ''' From MIC_RANGE3 downward each range is half the one above it, with 3.13 and 1.56 rounded
-    ''' to two decimal places. MIC_RANGE2 at 93 does not follow that halving.
-    ''' </summary>
-    Const MIC_RANGE2 As Single = 93
-    Const MIC_RANGE3 As Single = 50
-    Const MIC_RANGE4 As Single = 25
-    Const MIC_RANGE5 As Single = 12.5
-    Const MIC_RANGE6 As Single = 6.25
-    Const MIC_RANGE7 As Single = 3.13
-    Const MIC_RANGE8 As Single = 1.56
-#End Region
-
 #Region "Test Set Settings"
 
     ' ************************************************************************************************

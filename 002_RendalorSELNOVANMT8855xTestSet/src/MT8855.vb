@@ -261,127 +261,187 @@ Partial Public Class MT8855
         NewBase(connected, discoveredNum)
     End Sub
 
+    ''' <summary>
+    ''' Creates the parts of the instrument on one USB connection, hands each its handlers,
+    ''' presets the settings and, when asked, connects to the discovered test set.
+    ''' </summary>
+    Private Sub NewBase(ByVal connected As Boolean, ByVal discoveredNum As Byte)
+        mUsbConnection = New UsbConnection()
+        mFileAccess = New FileAccess(mUsbConnection)
+        mTestSetConfigBluetooth = New InstrTestSetConfiguration(InstrTestSetConfiguration.ConfigSystemMode.BluetoothMeasurement, mFileAccess, mUsbConnection)
+        mTestSetConfigPassThrough = New InstrTestSetConfiguration(InstrTestSetConfiguration.ConfigSystemMode.PassThrough, mFileAccess, mUsbConnection)
+        mTestSetConfigAnalogue = New InstrTestSetConfiguration(InstrTestSetConfiguration.ConfigSystemMode.AnalogueMeasurement, mFileAccess, mUsbConnection)
+        mBluetoothConfig = New InstrBluetoothConfiguration(mUsbConnection)
+        mBluetoothProfileMeasurements = New InstrBluetoothProfileConfiguration(InstrBluetoothProfileConfiguration.ConfigSystemMode.Measurement, mUsbConnection)
+        mBluetoothProfilePassThrough = New InstrBluetoothProfileConfiguration(InstrBluetoothProfileConfiguration.ConfigSystemMode.PassThrough, mUsbConnection)
+        mBluetoothProfile = mBluetoothProfileMeasurements
+        mOptionControl = New OptionControl(mUsbConnection)
+        mMeasurementConfigA2dp = New InstrMeasurementConfiguration(InstrMeasurementConfiguration.ConfigProfileType.A2dp, mUsbConnection, mOptionControl)
+        mMeasurementConfigHfHs = New InstrMeasurementConfiguration(InstrMeasurementConfiguration.ConfigProfileType.HfHs, mUsbConnection, mOptionControl)
+        mMeasurementConfigAnalogue = New InstrMeasurementConfiguration(InstrMeasurementConfiguration.ConfigProfileType.Analogue, mUsbConnection, mOptionControl)
+        mMeasurementResults = New InstrMeasurementResults(mUsbConnection)
+        mMeasurementControl = New InstrMeasurementControl(mUsbConnection)
+        mManufacturingSupport = New ManufacturingSupport(mUsbConnection)
+        mConnectionControl = New ConnectionControl(mUsbConnection)
+
+        AddHandler mUsbConnection.UsbConnectionUpdated, AddressOf mOptionControl.UsbConnectionUpdatedHandler
+        AddHandler mUsbConnection.TestSetCommunicationFailure, AddressOf TestSetCommsFailureEventHandlingMethod
+        For Each measurementConfig As InstrMeasurementConfiguration In {mMeasurementConfigA2dp, mMeasurementConfigHfHs, mMeasurementConfigAnalogue}
+            AddHandler measurementConfig.ApplicableMeasurementsChanged, AddressOf ApplicableMeasurementsChangedEventHandlingMethod
+            AddHandler measurementConfig.MeasurementConfigurationUpdated, AddressOf mMeasurementControl.Notify
+        Next
+        AddHandler mBluetoothProfileMeasurements.BluetoothProfileConfigurationUpdated, AddressOf mMeasurementControl.Notify
+        AddHandler mBluetoothProfilePassThrough.BluetoothProfileConfigurationUpdated, AddressOf mMeasurementControl.Notify
+        AddHandler mConnectionControl.DutInitiatedConnectionRequest, AddressOf DutInitiatedConnectionRequestEventHandlingMethod
+        AddHandler mConnectionControl.BluetoothConnectionUpdate, AddressOf BluetoothConnectionUpdateEventHandlingMethod
+        AddHandler mConnectionControl.BluetoothInquiryUpdate, AddressOf BluetoothInquiryUpdateEventHandlingMethod
+        AddHandler mConnectionControl.DutBluetoothInfoUpdate, AddressOf DutBluetoothInfoUpdateEventHandlingMethod
+        AddHandler mMeasurementResults.FFTMeasurementResultsUpdated, AddressOf FFTMeasusurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.LevelMeasurementResultsUpdated, AddressOf LevelMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.ThdPlusNMeasurementResultsUpdated, AddressOf ThdPlusNMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.ThdMeasurementResultsUpdated, AddressOf ThdMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.SinadMeasurementResultsUpdated, AddressOf SinadMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.StereoPhaseMeasurementResultsUpdated, AddressOf StereoPhaseMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.StereoSeparationMeasurementResultsUpdated, AddressOf StereoSeparationMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.PesqMeasurementResultsUpdated, AddressOf PesqMeasurementResultsUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.ThdPlusNvsLevelMeasurementResultsUpdated, AddressOf THDPlusNvsLevelMeasurementUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.ThdPlusNvsFrequencyMeasurementResultsUpdated, AddressOf THDPlusNvsFrequencyMeasurementUpdatedEventHandlingMethod
+        AddHandler mMeasurementResults.FrequencyResponseMeasurementResultsUpdated, AddressOf FrequencyResponseMeasurementUpdatedEventHandlingMethod
+        AddHandler mMeasurementControl.MeasurementsStarted, AddressOf MeasurementsStartedEventHandlingMethod
+        AddHandler mMeasurementControl.MeasurementsStopped, AddressOf MeasurementsStoppedEventHandlingMethod
+        AddHandler mMeasurementControl.MeasurementRoundComplete, AddressOf MeasurementRoundCompleteEventHandlingMethod
+        AddHandler mMeasurementControl.PesqCalibrationComplete, AddressOf PesqCalibrationCompleteEventHandlingMethod
+        AddHandler mMeasurementControl.PesqCalibrationStopped, AddressOf PesqCalibrationStoppedEventHandlingMethod
+
+        PresetSettings()
+        mBluetoothConfig.GetConfiguration(mConnectionControl.BluetoothConfiguration)
+
+        If connected Then
+            ConnectToTestSet(discoveredNum)
+        End If
+    End Sub
+
 #Region "Events"
 
     ''' <summary>
     ''' Notifies change in the methods available for different bluetooth sink interfaces
     ''' </summary>
-    Public Event ApplicableMeasurementsChanged(ByVal sender As Object, ByVal e As ApplicableMeasurementsChangedEventArgs)
+    Public Event ApplicableMeasurementsChanged As ApplicableMeasurementsChangedEventHandler
 
     ''' <summary>
     ''' Notifies change in the bluetooth connection state
     ''' </summary>
-    Public Event BluetoothConnectionUpdate(ByVal sender As Object, ByVal e As BluetoothConnectionUpdateEventArgs)
+    Public Event BluetoothConnectionUpdate As BluetoothConnectionUpdateEventHandler
 
     ''' <summary>
     ''' Indicates that the inquiry results have been updated
     ''' </summary>
-    Public Event BluetoothInquiryUpdate(ByVal sender As Object, ByVal e As BluetoothInquiryUpdateEventArgs)
+    Public Event BluetoothInquiryUpdate As BluetoothInquiryUpdateEventHandler
 
     ''' <summary>
     ''' Notifies connected DUT bluetooth information
     ''' </summary>
-    Public Event DutBluetoothInfoUpdate(ByVal sender As Object, ByVal e As DutBluetoothInfoUpdateEventArgs)
+    Public Event DutBluetoothInfoUpdate As DutBluetoothInfoUpdateEventHandler
 
     ''' <summary>
     ''' Indicates that a connection request has been received from the DUT
     ''' </summary>
-    Public Event DutInitiatedConnectionRequest(ByVal sender As Object, ByVal e As DutInitiatedConnectionRequestEventArgs)
+    Public Event DutInitiatedConnectionRequest As DutInitiatedConnectionRequestEventHandler
 
     ''' <summary>
     ''' Returns FFT Measurement Results
     ''' </summary>
-    Public Event FFTMeasurementResultUpdated(ByVal sender As Object, ByVal e As FFTMeasurementResultUpdatedEventArgs)
+    Public Event FFTMeasurementResultUpdated As FFTMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns Level Measurement Results
     ''' </summary>
-    Public Event LevelMeasurementResultUpdated(ByVal sender As Object, ByVal e As LevelMeasurementResultUpdatedEventArgs)
+    Public Event LevelMeasurementResultUpdated As LevelMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Measurement operation has started
     ''' </summary>
-    Public Event MeasurementsStarted(ByVal sender As Object, ByVal e As EventArgs)
+    Public Event MeasurementsStarted As MeasurementsStartedEventHandler
 
     ''' <summary>
     ''' Measurement operation has stopped
     ''' </summary>
-    Public Event MeasurementsStopped(ByVal sender As Object, ByVal e As MeasurementsStoppedEventArgs)
+    Public Event MeasurementsStopped As MeasurementsStoppedEventHandler
 
     ''' <summary>
     ''' Measurement operation has completed
     ''' </summary>
-    Public Event MeasurementRoundComplete(ByVal sender As Object, ByVal e As EventArgs)
+    Public Event MeasurementRoundComplete As MeasurementRoundCompleteEventHandler
 
     ''' <summary>
     ''' Indicates that the PESQ Calibration has completed
     ''' </summary>
-    Public Event PesqCalibrationComplete(ByVal sender As Object, ByVal e As EventArgs)
+    Public Event PesqCalibrationComplete As PesqCalibrationCompleteEventHandler
 
     ''' <summary>
     ''' Indicates that the PESQ Calibration wasn't complete - typically because the user chose to stop it.
     ''' </summary>
-    Public Event PesqCalibrationStopped(ByVal sender As Object, ByVal e As PesqCalibrationStoppedEventArgs)
+    Public Event PesqCalibrationStopped As PesqCalibrationStoppedEventHandler
 
     ''' <summary>
     ''' Returns THD+N Measurement Results
     ''' </summary>
-    Public Event ThdPlusNMeasurementResultUpdated(ByVal sender As Object, ByVal e As ThdPlusnMeasurementResultUpdatedEventArgs)
+    Public Event ThdPlusNMeasurementResultUpdated As ThdPlusNMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns THD Measurement Results
     ''' </summary>
-    Public Event ThdMeasurementResultUpdated(ByVal sender As Object, ByVal e As ThdMeasurementResultUpdatedEventArgs)
+    Public Event ThdMeasurementResultUpdated As ThdMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns Sinad Measurement Results
     ''' </summary>
-    Public Event SinadMeasurementResultUpdated(ByVal sender As Object, ByVal e As SinadMeasurementResultUpdatedEventArgs)
+    Public Event SinadMeasurementResultUpdated As SinadMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns Stereo Phase Measurement Results
     ''' </summary>
-    Public Event StereoPhaseMeasurementResultUpdated(ByVal sender As Object, ByVal e As StereoPhaseMeasurementResultUpdatedEventArgs)
+    Public Event StereoPhaseMeasurementResultUpdated As StereoPhaseMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns Stereo Separation Measurement Results
     ''' </summary>
-    Public Event StereoSeparationMeasurementResultUpdated(ByVal sender As Object, ByVal e As StereoSeparationMeasurementResultUpdatedEventArgs)
+    Public Event StereoSeparationMeasurementResultUpdated As StereoSeparationMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns PESQ Measurement Results
     ''' </summary>
-    Public Event PesqMeasurementResultUpdated(ByVal sender As Object, ByVal e As PesqMeasurementResultUpdatedEventArgs)
+    Public Event PesqMeasurementResultUpdated As PesqMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns THD+N vs Frequency Measurement Results
     ''' </summary>
-    Public Event THDPlusNvsFrequencyMeasurementResultUpdated(ByVal sender As Object, ByVal e As ThdPlusNvsFrequencyMeasurementResultUpdatedEventArgs)
+    Public Event THDPlusNvsFrequencyMeasurementResultUpdated As THDPlusNvsFrequencyMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns THD+N vs Level Measurement Results
     ''' </summary>
-    Public Event THDPlusNvsLevelMeasurementResultUpdated(ByVal sender As Object, ByVal e As ThdPlusNvsLevelMeasurementResultUpdatedEventArgs)
+    Public Event THDPlusNvsLevelMeasurementResultUpdated As THDPlusNvsLevelMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Returns Frequency Response Measurement Results
     ''' </summary>
-    Public Event FrequencyResponseMeasurementResultUpdated(ByVal sender As Object, ByVal e As FrequencyResponseMeasurementResultUpdatedEventArgs)
+    Public Event FrequencyResponseMeasurementResultUpdated As FrequencyResponseMeasurementResultUpdatedEventHandler
 
     ''' <summary>
     ''' Indicates that the test set appears to be no longer communicating with the control software or there was an error during the handling of messages
     ''' </summary>
-    Public Event TestSetCommunicationFailure(ByVal sender As Object, ByVal e As EventArgs)
+    Public Event TestSetCommunicationFailure As TestSetCommunicationFailureEventHandler
 
     ''' <summary>
     ''' Returns Flash Progress
     ''' </summary>
-    Public Event ProgFlashProgress(ByVal sender As Object, ByVal e As ManufacturingSupport.FlashProgressEventArgs)
+    Public Event ProgFlashProgress As ProgFlashProgressEventHandler
 
     ''' <summary>
     ''' Indicates that the status of the test set has changed
     ''' </summary>
-    Public Event TestSetStatusReport(ByVal sender As Object, ByVal e As StatusReportEventArgs)
+    Public Event TestSetStatusReport As TestSetStatusReportEventHandler
 
 #End Region
 

@@ -106,7 +106,7 @@ Public Class RendalorBinaryReader
         Dim aByte As Byte
         ' One byte per character, whatever encoding was given: byte &HE9 becomes U+00E9.
         aByte = ReadByte() 'Note that it handles the mScramblingArrayIndex property already
-        Return Convert.ToChar(aByte)
+        Return System.Convert.ToChar(aByte)
     End Function
 
 
@@ -115,7 +115,7 @@ Public Class RendalorBinaryReader
         bytes = ReadBytes(count)
         Dim chars(bytes.Length - 1) As Char
         For i As Integer = 0 To bytes.Length - 1
-            chars(i) = Convert.ToChar(bytes(i))
+            chars(i) = System.Convert.ToChar(bytes(i))
         Next
         Return chars
     End Function
@@ -125,7 +125,7 @@ Public Class RendalorBinaryReader
         bytes = ReadBytes(count)
 
         For i As Integer = 0 To bytes.Length - 1
-            buffer(i + index) = Convert.ToChar(bytes(i))
+            buffer(i + index) = System.Convert.ToChar(bytes(i))
         Next
 
         ' Less than count when the stream ends.

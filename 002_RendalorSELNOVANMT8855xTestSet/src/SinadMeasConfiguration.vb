@@ -165,7 +165,7 @@ Friend Class SinadMeasConfiguration
     End Property
 
     'measurement lower/upper boundary
-    Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
+    Default Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
         Get
             ' Profiles other than A2dp and Analogue take the HFHS bound whatever the FFT
             ' resolution.
@@ -278,7 +278,7 @@ Friend Class SinadMeasConfiguration
             'add the invalid SINAD averaging number to the list of invalid settings
             '  -> not a power of 2
             invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.SinadAveragingNumber, _
-                                                          MT8855.SettingsStatusCode.NotAPowerOf2))
+                                                          MT8855.SettingsStatusCode.NotAPowerOf2, Nothing, Nothing))
             'set flag
             avgNumValid = False
 
@@ -313,7 +313,7 @@ Friend Class SinadMeasConfiguration
     Friend Function SendConfigToTestSet() As MT8855.StatusCode
 
         'check if the test set is connected
-        If (Not mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = MT8855.StandardReturnCode) Then
+        If (Not mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             ' Either no connection or an id that CodeType classifies as a standard return code
             ' counts as no test set. Nothing is sent in that case.
             Return MT8855.StatusCode.NoTestSetConnected

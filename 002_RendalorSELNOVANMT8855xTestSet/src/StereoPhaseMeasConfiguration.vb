@@ -127,7 +127,7 @@ Friend Class StereoPhaseMeasConfiguration
     ''' A profile other than the three listed reaches End Get without a Return, so the property
     ''' yields 0.
     ''' </summary>
-    Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
+    Default Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
         Get
             If (mConfigProfile = InstrMeasurementConfiguration.ConfigProfileType.A2dp) Then
                 If (fftResolution = MT8855.FftResolution.Normal) Then
@@ -237,7 +237,7 @@ Friend Class StereoPhaseMeasConfiguration
             'add the invalid stereo phase averaging number to the list of invalid settings
             'not a power of 2
             invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.StereoPhaseAveragingNumber, _
-                                                          MT8855.SettingsStatusCode.NotAPowerOf2))
+                                                          MT8855.SettingsStatusCode.NotAPowerOf2, Nothing, Nothing))
             'set flag
             avgNumValid = False
 
@@ -305,7 +305,7 @@ Friend Class StereoPhaseMeasConfiguration
     Friend Function SendConfigToTestSet() As MT8855.StatusCode
 
         'check if the test set is connected
-        If (Not mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = MT8855.StandardReturnCode) Then
+        If (Not mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             ' Either no connection or an id that CodeType classifies as a standard return code
             ' counts as no test set. Nothing is sent in that case.
             Return MT8855.StatusCode.NoTestSetConnected

@@ -174,7 +174,7 @@ Friend Class StereoSeparationMeasConfiguration
     ''' resolution the floor drops to 150 and 200 is accepted. A profile that is neither A2dp nor
     ''' Analogue gives 0 here and 0 from UpperMeasLimit, so only 0 counts as in range.
     ''' </summary>
-    Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
+    Default Friend ReadOnly Property LowerMeasLimit(fftResolution As MT8855.FftResolution) As UInt16
             Get
                 Dim measLimit = New UInt16()
 
@@ -367,7 +367,7 @@ Friend Class StereoSeparationMeasConfiguration
 
             ' An MT8852 is reported as NoTestSetConnected, because this command is sent only to
             ' other models.
-            If Not (mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = MT8855.TestSetModelType.MT8852) Then
+            If Not (mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
                 statusCode = MT8855.StatusCode.NoTestSetConnected
             Else
                 ' The instrument-side enums are sent, not the public MT8855 ones.

@@ -458,7 +458,7 @@ Friend Class ThdMeasConfiguration
         Dim statusCode As MT8855.StatusCode
 
         ' An incompatible firmware/hardware pair is reported the same way as no connection.
-        If Not mUsbConnection.Connected Or (mUsbConnection.TestSetId.CodeType = TestSetCodeType.FirmwareHardwareIncompatible) Then
+        If Not mUsbConnection.Connected Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             statusCode = MT8855.StatusCode.NoTestSetConnected
         Else
 

@@ -129,7 +129,7 @@ Friend Class ThdPlusNMeasConfiguration
     ''' Any profile other than A2dp or Analogue gets the HFHS limits, and those ignore the FFT
     ''' resolution. Any resolution other than Normal gets the lower bound of 150 instead of 250.
     ''' </summary>
-    Friend ReadOnly Property LowerMeasLimit(ByVal fftResolution As MT8855.FftResolution) As UInt16
+    Default Friend ReadOnly Property LowerMeasLimit(ByVal fftResolution As MT8855.FftResolution) As UInt16
         Get
             If mConfigProfile = InstrMeasurementConfiguration.ConfigProfileType.A2dp Then
                 If fftResolution = MT8855.FftResolution.Normal Then
@@ -258,16 +258,16 @@ Friend Class ThdPlusNMeasConfiguration
         If newMeasUnits = MT8855.ThdMeasurementResultUnits.dB Then
             If Not ValidateUpperLimitInRange(newLimits.upperLimit) Then
                 invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.ThdPlusNUpperLimit, MT8855.SettingsStatusCode.OutOfRange, _
-                                                              Utility.Convert.dBToString(UpperLimitLowerLim), Utility.Convert.dBToString(UpperLimitUpperLim)))
+                                                              Convert.dBToString(UpperLimitLowerLim), Convert.dBToString(UpperLimitUpperLim)))
                 validated = False
             End If
         ElseIf newMeasUnits = MT8855.ThdMeasurementResultUnits.Percent Then
             ' A percent value that cannot be converted to dB is reported as OutOfRange. The bounds
             ' shown are the dB range given in percent.
-            If Not Utility.Convert.PctTodB(newLimits.upperLimit, upperLim_dB) OrElse _
+            If Not Convert.PctTodB(newLimits.upperLimit, upperLim_dB) OrElse _
                     Not ValidateUpperLimitInRange(upperLim_dB) Then
                 invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.ThdPlusNUpperLimit, MT8855.SettingsStatusCode.OutOfRange, _
-                                                              Utility.Convert.dBToPctString(UpperLimitLowerLim), Utility.Convert.dBToPctString(UpperLimitUpperLim)))
+                                                              Convert.dBToPctString(UpperLimitLowerLim), Convert.dBToPctString(UpperLimitUpperLim)))
                 validated = False
             End If
         End If
@@ -291,7 +291,7 @@ Friend Class ThdPlusNMeasConfiguration
         If Me.MeasUnits = MT8855.ThdMeasurementResultUnits.dB Then
             upperLim_dB = newLimits.upperLimit
         ElseIf Me.MeasUnits = MT8855.ThdMeasurementResultUnits.Percent Then
-            If Utility.Convert.PctTodB(newLimits.upperLimit, upperLim_dB) = False Then
+            If Convert.PctTodB(newLimits.upperLimit, upperLim_dB) = False Then
                 ' A percent value that cannot be converted falls back to the 0 dB default.
                 upperLim_dB = UPPER_LIMIT_DEFAULT
             End If
@@ -311,7 +311,7 @@ Friend Class ThdPlusNMeasConfiguration
             ' returned as -40.0.
             measLimits.upperLimit = CSng(System.Math.Round(Me.UpperLimit, 1))
         ElseIf Me.MeasUnits = MT8855.ThdMeasurementResultUnits.Percent Then
-            Utility.Convert.dBToPct(Me.UpperLimit, measLimits.upperLimit)
+            Convert.dBToPct(Me.UpperLimit, measLimits.upperLimit)
         End If
     End Sub
 
@@ -320,7 +320,7 @@ Friend Class ThdPlusNMeasConfiguration
         Dim configVals As MT8855xDriverAPI.ThdPlusNMeasCfg
 
         ' The command needs both a live connection and a known test set ID code type.
-        If Not mUsbConnection.Connected Or mUsbConnection.TestSetId.CodeType = UsbConnection.TEST_SET_ID_CODE_TYPE_UNKNOWN Then
+        If Not mUsbConnection.Connected Or MT8855.CodeType(mUsbConnection.TestSetId) = 66 Then
             Return MT8855.StatusCode.NoTestSetConnected
         End If
 

@@ -608,7 +608,7 @@ Friend Class ThdPlusNvsFreqMeasConfiguration
         Dim cmdStatus As MT8855xDriverAPI.UsbCmdStatusCode
 
         ' An IQ-only test set is reported as not connected, and nothing is sent to it.
-        If Not mUsbConnection.Connected Or MT8855.CodeType(mUsbConnection.TestSetId) = MT8855.TestSetCodeType.IqOnly _
+        If Not mUsbConnection.Connected Or MT8855.CodeType(mUsbConnection.TestSetId) = 66 _
         Then
             Return MT8855.StatusCode.NoTestSetConnected
         End If

@@ -1219,7 +1219,7 @@ Namespace Global.Rendalor.SELNOVAN.MT8855x.Driver
         ' ----------------------------------------------------------------------------------------------------
 
         <DllImport("UsbDriver.dll", EntryPoint:="LookForTestSets")>
-        Public Shared Function LookForTestSets(ByRef numberOfTestSets As UInt32, <Out(), MarshalAs(UnmanagedType.LPArray, SizeConst:=MAX_CONTROLLED_TEST_SETS)> ByVal testSetInfo() As DevIdInfo) As UsbCmdStatusCode
+        Public Shared Function LookForTestSets(ByRef numberOfTestSets As UInt32, <Out(), MarshalAs(UnmanagedType.LPArray)> ByVal testSetInfo() As DevIdInfo) As UsbCmdStatusCode
         End Function
 
         ' ====================================================================================================
