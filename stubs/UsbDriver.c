@@ -28,6 +28,7 @@ typedef struct { BtAddr addr; char name[21]; } Dut;
 static Dut inq[MAX_DUTS];                    /* devices found by the last inquiry */
 static int inqN, addrFifo[MAX_DUTS], addrHead, addrTail, nameFifo[MAX_DUTS], nameHead, nameTail;
 static BtAddr lastAddr;
+static Dut connDut;                          /* the DUT of the last connection; name slot MAX_DUTS */
 
 __attribute__((constructor)) static void init(void)
 {
@@ -255,9 +256,12 @@ static void deliver(const Pending *p)
     case EV_INQUIRY:
         if (p->status == 1 && addrTail < MAX_DUTS)
             addrFifo[addrTail++] = p->arg;
-        else if (p->status == 2 && nameTail < MAX_DUTS)
-            nameFifo[nameTail++] = p->arg;
-        else if (p->status == 3)
+        else if (p->status == 2) {
+            if (nameHead == nameTail)
+                nameHead = nameTail = 0;      /* every name read: the queue starts again */
+            if (nameTail < MAX_DUTS)
+                nameFifo[nameTail++] = p->arg;
+        } else if ((p->status == 3 && !p->arg) || p->status == 5)
             S.inquiring = 0;
         break;
     case EV_CONNECTED:
@@ -514,14 +518,23 @@ static int load_duts(Dut *d, int max)
     return n;
 }
 
-static int in_range(BtAddr a)
+/* Whether a DUT at this address is in range; found (when not NULL) gets it. */
+static int find_dut(BtAddr a, Dut *found)
 {
     Dut d[MAX_DUTS];
     int i, n = load_duts(d, MAX_DUTS);
     for (i = 0; i < n; i++)
-        if (d[i].addr.lap == (a.lap & 0xFFFFFF) && d[i].addr.uap == a.uap && d[i].addr.nap == a.nap)
+        if (d[i].addr.lap == (a.lap & 0xFFFFFF) && d[i].addr.uap == a.uap && d[i].addr.nap == a.nap) {
+            if (found)
+                *found = d[i];
             return 1;
+        }
     return 0;
+}
+
+static int in_range(BtAddr a)
+{
+    return find_dut(a, NULL);
 }
 
 static int timeout_ms(int units)   /* paging timeout units of 0.625 s */
@@ -542,9 +555,13 @@ API st_t PerformInquiry(uint8_t ts)
         S.inquiring = 1;
         for (i = 0; i < inqN; i++)
             post(EV_INQUIRY, 1, t += 300, i);
-        for (i = 0; S.inqNames && i < inqN; i++)
-            post(EV_INQUIRY, 2, t += 200, i);
-        post(EV_INQUIRY, 3, t + 200, 0);
+        post(EV_INQUIRY, 3, t += 200, S.inqNames);    /* arg: name discovery follows */
+        if (S.inqNames) {                              /* started, one name per device, complete */
+            post(EV_INQUIRY, 4, t += 100, 0);
+            for (i = 0; i < inqN; i++)
+                post(EV_INQUIRY, 2, t += 200, i);
+            post(EV_INQUIRY, 5, t + 200, 0);
+        }
     }
     return leave("PerformInquiry", st);
 }
@@ -564,7 +581,8 @@ API st_t ReadInqName(uint8_t ts, BtAddr *addr, char *friendlyName)
 {
     st_t st = begin();
     if (st == OK) {
-        const Dut *d = nameHead < nameTail ? &inq[nameFifo[nameHead++]] : NULL;
+        int k = nameHead < nameTail ? nameFifo[nameHead++] : -1;
+        const Dut *d = k < 0 ? NULL : k == MAX_DUTS ? &connDut : &inq[k];
         SET(addr, d ? d->addr : lastAddr);
         put(friendlyName, 21, d ? d->name : "");
     }
@@ -598,15 +616,17 @@ API st_t PairWithDut(uint8_t ts)
     return leave("PairWithDut", st);
 }
 
-/* Connects with audio to the DUT set by SetDutAddress when it is in range, else pages until the
- * paging timeout and reports a page timeout. */
+/* Connects with audio to the DUT set by SetDutAddress when it is in range and then reports its
+ * name (an inquiry name event while connected), else pages until the paging timeout and reports
+ * a page timeout. */
 API st_t ConnectToDut(uint8_t ts)
 {
     st_t st = begin();
     if (st == OK) {
-        if (in_range(S.dutAddr))
+        if (find_dut(S.dutAddr, &connDut)) {
             post(EV_CONNECTED, 1, 600, 0);
-        else
+            post(EV_INQUIRY, 2, 700, MAX_DUTS);
+        } else
             post(EV_CONNECTED, 10, timeout_ms(S.pagingTimeout), 0);
     }
     return leave("ConnectToDut", st);
