@@ -5,7 +5,8 @@
  * Bluetooth inquiry and DUT connection, options, manufacturing, flash and debug-log calls;
  * UsbDriverMeasure.c holds the measurement rounds and their results.
  * DUTs in range: MT8855_STUB_DUTS="0002EE112233=Headset;0002EE445566=Speaker" (address in hex as
- * NAP UAP LAP, then the friendly name); unset means no DUT is in range. */
+ * NAP UAP LAP, then the friendly name); unset means no DUT is in range. MT8855_STUB_DUT_REQUEST (12 hex
+ * digits) names one of them that asks to connect while DUT-initiated connections are allowed. */
 #include <stdarg.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -29,6 +30,7 @@ static Dut inq[MAX_DUTS];                    /* devices found by the last inquir
 static int inqN, addrFifo[MAX_DUTS], addrHead, addrTail, nameFifo[MAX_DUTS], nameHead, nameTail;
 static BtAddr lastAddr;
 static Dut connDut;                          /* the DUT of the last connection; name slot MAX_DUTS */
+static BtAddr reqAddr;                       /* the DUT whose connection request was reported */
 
 __attribute__((constructor)) static void init(void)
 {
@@ -267,6 +269,9 @@ static void deliver(const Pending *p)
     case EV_CONNECTED:
         S.dutConnected = p->status == 1;
         break;
+    case EV_DUT_REQUEST:
+        lastAddr = reqAddr;                   /* ReadInqAddr gives the requesting DUT */
+        break;
     case EV_DISCONNECTED:
         S.dutConnected = 0;
         break;
@@ -454,7 +459,6 @@ SETTER(SetDutInput, int32_t, dutPart)
 SETTER(SetPairingState, int32_t, pairing)
 SETTER(SetPagingTimeout, uint8_t, pagingTimeout)
 SETTER(SetConnectionTimeout, uint8_t, connTimeout)
-SETTER(SetAllowDutInitiatedConnectionState, int32_t, allowDutConn)
 
 API st_t SetScoType(uint8_t ts, int32_t pktType, int32_t voiceSetting)
 {
@@ -602,7 +606,32 @@ API st_t CancelInquiry(uint8_t ts)
 
 POSTER(UnpairFromDut, EV_UNPAIRED, 0, 200)
 POSTER(PerformPassThroughCalibration, EV_PASS_CAL, 0, 500)
-ANSWER(AcceptDutInitiatedConnection, int32_t state)
+/* MT8855_STUB_DUT_REQUEST="0002EE112233" names a DUT in range that asks to connect: while
+ * DUT-initiated connections are allowed, its request is reported; accepting connects to it. */
+API st_t SetAllowDutInitiatedConnectionState(uint8_t ts, int32_t allow)
+{
+    st_t st = begin();
+    if (st == OK) {
+        const char *req = getenv("MT8855_STUB_DUT_REQUEST");
+        unsigned long long v = req && strlen(req) == 12 ? strtoull(req, NULL, 16) : 0;
+        S.allowDutConn = allow;
+        if (allow && v) {
+            reqAddr = (BtAddr){ .lap = v & 0xFFFFFF, .uap = v >> 24 & 0xFF, .nap = v >> 32 };
+            post(EV_DUT_REQUEST, 0, 300, 0);
+        }
+    }
+    return leave("SetAllowDutInitiatedConnectionState", st);
+}
+
+API st_t AcceptDutInitiatedConnection(uint8_t ts, int32_t state)
+{
+    st_t st = begin();
+    if (st == OK && state && find_dut(reqAddr, &connDut)) {
+        post(EV_CONNECTED, 1, 600, 0);
+        post(EV_INQUIRY, 2, 700, MAX_DUTS);
+    }
+    return leave("AcceptDutInitiatedConnection", st);
+}
 
 API st_t PairWithDut(uint8_t ts)
 {

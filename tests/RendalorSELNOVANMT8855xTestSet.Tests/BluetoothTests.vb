@@ -77,6 +77,7 @@ Namespace BluetoothTests
                 TestSet.ConnectDut(instrument, TestSet.SPEAKER)
                 Assert.Equal(MT8855.BluetoothConnectionState.ConnectedWithAudio, instrument.ConnectionState)
                 Assert.True(TestSet.WaitFor(Function() infos.Count = 1))
+                Assert.True(instrument.DutBluetoothInformation.IsValid)
                 Assert.Equal(TestSet.SPEAKER, infos.First().address.ToString())
                 Assert.Equal("Speaker", infos.First().friendlyName)
                 Dim history = instrument.ConnectionHistory.Single()
@@ -89,6 +90,7 @@ Namespace BluetoothTests
                 Assert.True(TestSet.WaitFor(Function() states.Count = 2))
                 Assert.Equal({MT8855.BluetoothConnectionState.ConnectedWithAudio, MT8855.BluetoothConnectionState.Disconnected}, states.ToArray())
                 Assert.Single(instrument.ConnectionHistory)
+                Assert.False(instrument.DutBluetoothInformation.IsValid)
             Finally
                 instrument.Close()
             End Try
@@ -110,6 +112,20 @@ Namespace BluetoothTests
                 Assert.True(TestSet.WaitFor(Function() states.Count = 1))
                 Assert.Equal(MT8855.BluetoothConnectionState.PageTimeout, states.First())
                 Assert.Empty(instrument.ConnectionHistory)
+                Assert.False(instrument.DutBluetoothInformation.IsValid)
+            Finally
+                instrument.Close()
+            End Try
+        End Sub
+
+        <Fact>
+        Public Sub SwitchingBluetoothOffDropsTheDut()
+            Dim instrument As MT8855 = TestSet.Connect()
+            Try
+                TestSet.ConnectDut(instrument)
+                Assert.Equal(MT8855.StatusCode.Success, instrument.SetBluetoothConnectionEnable(False))
+                Assert.True(TestSet.WaitFor(Function() instrument.ConnectionState = MT8855.BluetoothConnectionState.Disconnected))
+                Assert.Equal(MT8855.TestSetState.Idle, instrument.CurrentTestSetState)
             Finally
                 instrument.Close()
             End Try
@@ -136,11 +152,29 @@ Namespace BluetoothTests
         End Sub
 
         <Fact>
-        Public Sub AcceptConnectionWithoutARequestIsRefused()
+        Public Sub AcceptingADutRequestConnectsIt()
+            Environment.SetEnvironmentVariable("MT8855_STUB_DUT_REQUEST", TestSet.HEADSET)
             Dim instrument As MT8855 = TestSet.Connect()
             Try
+                Dim requests As New ConcurrentQueue(Of String)
+                AddHandler instrument.DutInitiatedConnectionRequest, Sub(s, e) requests.Enqueue(e.DutBluetoothAddress.ToString())
+                Assert.Equal(MT8855.StatusCode.NoDutConnectionRequestReceived, instrument.AcceptConnectionFromDut(True))
+
+                Dim config As New MT8855.BluetoothConfiguration
+                instrument.GetBluetoothConfiguration(config)
+                config.allowDutInitiatedConnection = True
+                Assert.Equal(MT8855.StatusCode.Success, instrument.SetBluetoothConfiguration(config, New List(Of MT8855.InvalidSettingInfo)))
+                Assert.True(TestSet.WaitFor(Function() requests.Count = 1))
+                Assert.Equal(TestSet.HEADSET, requests.First())
+
+                Assert.Equal(MT8855.StatusCode.Success, instrument.AcceptConnectionFromDut(True))
+                Assert.True(TestSet.WaitFor(Function() instrument.ConnectionHistory.Any(Function(d) d.friendlyName = "Headset")))
+                Assert.Equal(MT8855.TestSetState.Connected, instrument.CurrentTestSetState)
+                Assert.Equal(MT8855.BluetoothConnectionState.ConnectedWithAudio, instrument.ConnectionState)
+                Assert.Equal(TestSet.HEADSET, instrument.DutBluetoothInformation.address.ToString())
                 Assert.Equal(MT8855.StatusCode.NoDutConnectionRequestReceived, instrument.AcceptConnectionFromDut(True))
             Finally
+                Environment.SetEnvironmentVariable("MT8855_STUB_DUT_REQUEST", Nothing)
                 instrument.Close()
             End Try
         End Sub
