@@ -91,10 +91,14 @@ Public Class ConfigurationTests
         Dim instrument As MT8855 = TestSet.Connect()
         Try
             Dim invalid As New List(Of InvalidSettingInfo), contrast As Integer, level As Single, monitor As Byte
-            Dim cfg As TestSetConfiguration
+            Dim bluetooth As BluetoothConfiguration, cfg As TestSetConfiguration
+            instrument.GetBluetoothConfiguration(bluetooth)
+            bluetooth.bluetoothConnectionEnabled = False
+            Assert.Equal(StatusCode.Success, instrument.SetBluetoothConfiguration(bluetooth, invalid))
             instrument.GetTestSetConfiguration(cfg)
+            cfg.inputSource = TestSetInputSource.Line
+            cfg.outputMode = TestSetOutputMode.Lineout
             cfg.monitorSource = TestSetMonitorSource.AnalogueAudioInput
-            cfg.outputMode = TestSetOutputMode.Speaker
             Assert.Equal(StatusCode.Success, instrument.SetTestSetConfiguration(cfg, invalid))
             Dim log As String = Sent(instrument, Sub()
                                                      Assert.Equal(StatusCode.Success, instrument.SetTestSetLcdContrast(3, invalid))
@@ -103,16 +107,23 @@ Public Class ConfigurationTests
                                                  End Sub)
             Assert.Contains("SetLcdContrast 0", log)
             Assert.Contains("SetMonitorSpkrVolume 0", log)
-            Assert.Contains("SetSpeakerOutputVolume 0", log)
             instrument.GetTestSetLcdContrast(contrast)
             instrument.GetTestSetMonitorLevel(monitor)
             instrument.GetTestSetOutputLevel(level)
             Assert.Equal({3, 60}, {contrast, CInt(monitor)})
             Assert.Equal(0.25F, level)
+            ' The line output loops back to the line input: the level measured is the level sent.
+            Dim stopped As Boolean, result As LevelMeasurementResult
+            AddHandler instrument.MeasurementsStopped, Sub(sender) stopped = True
+            Assert.Equal(StatusCode.Success, instrument.RunMeasurementsOnce())
+            Assert.True(TestSet.WaitFor(Function() stopped))
+            instrument.GetLevelMeasurementResult(result)
+            Assert.Equal(0.25F, result.leftChannelReferenceResult, 2)
+
             Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetLcdContrast(0, invalid))
             Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetMonitorLevel(101, invalid))
-            Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetOutputLevel(2.9F, invalid))
-            Assert.Equal({SettingsId.LcdContrast, SettingsId.MonitorAnalogueInputLevel, SettingsId.SpeakerVolume}, Ids(invalid))
+            Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetOutputLevel(2.5F, invalid))
+            Assert.Equal({SettingsId.LcdContrast, SettingsId.MonitorAnalogueInputLevel, SettingsId.LineOutputLevel}, Ids(invalid))
         Finally
             instrument.Close()
         End Try
