@@ -111,10 +111,11 @@ Friend Class ConnectionControl
     Public Event DutInitiatedConnectionRequest(ByVal sender As Object, ByVal e As DutInitiatedConnectionRequestEventArgs)
 
     ''' <summary>
-    ''' Starts with empty inquiry results and history, and no DUT address.
+    ''' Starts disconnected, with empty inquiry results and history, and no DUT address.
     ''' </summary>
     Public Sub New(ByRef usb As UsbConnection)
         mUsbConnection = usb
+        mConnectionState = BluetoothConnectionState.Disconnected
         mInquiryResults = New List(Of DutBluetoothInfo)
         mConnectionHistory = New List(Of DutBluetoothInfo)
         mDutBluetoothInformation.Invalidate()
