@@ -1390,7 +1390,8 @@ Friend Class InstrMeasurementResults
 
             'populate left and right reference results
             If result.pointNum = 0 Then
-                'reference result
+                'reference result, which starts a sweep: no point has been checked yet
+                mFrequencyResponseMeasurementResult.limitCheckStatus = If(measurementParametersLimitsEnabled, MeasurementResultLimitCheckStatus.Pass, MeasurementResultLimitCheckStatus.Disabled)
                 mFrequencyResponseMeasurementResult.leftChannelReference = ConvertLevelMeasurementReferenceResult(result.leftValue)
                 ' The right reference is converted even for mono results.
                 mFrequencyResponseMeasurementResult.rightChannelReference = ConvertLevelMeasurementReferenceResult(result.rightValue)
@@ -1441,7 +1442,7 @@ Friend Class InstrMeasurementResults
                 frequencyResponseMeasurementResultPointResult = FrequencyResponseMeasurementResultLimitCheck(pointNumberMinusOne, _
                                                  mFrequencyResponseMeasurementResult.leftChannelResults(pointNumberMinusOne), _
                                                  mFrequencyResponseMeasurementResult.rightChannelResults(pointNumberMinusOne))
-                If frequencyResponseMeasurementResultPointResult <> MeasurementResultLimitCheckStatus.Pass Then
+                If frequencyResponseMeasurementResultPointResult = MeasurementResultLimitCheckStatus.Fail Then
                     mFrequencyResponseMeasurementResult.limitCheckStatus = MeasurementResultLimitCheckStatus.Fail
                 End If
             End If

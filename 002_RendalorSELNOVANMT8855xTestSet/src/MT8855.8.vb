@@ -573,7 +573,7 @@ Partial Public Class MT8855
             If mNumberOfFrequencySteps <> 0 Then
                 ' The / operator returns Double, so a fractional step survives until the cast
                 ' to Single. For example, 1000 to 2000 in 3 steps gives about 333.33.
-                mlinearStepSize = CSng((mStopFrequency - mStartFrequency) / mNumberOfFrequencySteps)
+                mlinearStepSize = CSng((CInt(mStopFrequency) - mStartFrequency) / mNumberOfFrequencySteps)
                 ' This is the n-th root of stop/start, the ratio between neighbouring points
                 ' on a logarithmic scale. A start of 0 makes Log10 return negative infinity,
                 ' so the multiplier becomes positive infinity.
@@ -821,7 +821,7 @@ Partial Public Class MT8855
         ''' </summary>
         Private Sub calcStepSize()
             If NumberOfFrequencySteps <> 0 Then
-                mFrequencyStepSize = CSng((StopFrequency - StartFrequency) / NumberOfFrequencySteps)
+                mFrequencyStepSize = CSng((CInt(StopFrequency) - StartFrequency) / NumberOfFrequencySteps)
             End If
         End Sub
     End Structure

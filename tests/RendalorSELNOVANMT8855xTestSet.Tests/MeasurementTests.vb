@@ -86,6 +86,7 @@ Namespace MeasurementTests
                 Assert.Equal(4, response.numberOfPoints)
                 Assert.Equal({300.0!, 1100.0!, 1900.0!, 2700.0!}, response.frequencyPoints.Take(4).Select(Function(f) CSng(Math.Round(f))))
                 Assert.All(response.leftChannelResults.Take(4), Sub(r) Assert.InRange(r, -0.5!, 0.5!))
+                Assert.Equal(MeasurementResultLimitCheckStatus.Disabled, response.limitCheckStatus)
 
                 ' Other frequencies: 20 Hz is below the DUT's band.
                 cfg.levelMeasurementConfiguration.frequency1 = 20
@@ -240,11 +241,21 @@ Namespace MeasurementTests
                 cfg.thdPlusNMeasurementEnabled = True
                 cfg.thdPlusNMeasurementConfiguration.limitCheckingEnabled = True
                 cfg.thdPlusNMeasurementLimits.upperLimit = -90
+                Sweep(cfg, 20, 200)
+                cfg.frequencyResponseMeasurementConfiguration.limitCheckingEnabled = True
+                With cfg.frequencyResponseMeasurementLimits
+                    .LowerSegment1StartFrequency = 20 : .LowerSegment1StopFrequency = 1000
+                    .LowerSegment1StartLimit = -3 : .LowerSegment1StopLimit = -3
+                    .UpperSegment1StartFrequency = 20 : .UpperSegment1StopFrequency = 1000
+                    .UpperSegment1StartLimit = 3 : .UpperSegment1StopLimit = 3
+                End With
                 Apply(instrument, cfg)
                 RunOnce(instrument)
                 Dim level As New LevelMeasurementResult, thdn As New ThdPlusNMeasurementResult
+                Dim response As New FrequencyResponseMeasurementResult
                 instrument.GetLevelMeasurementResult(level)
                 instrument.GetThdPlusNMeasurementResult(thdn)
+                instrument.GetFrequencyResponseMeasurementResult(response)
 
                 ' The DUT's audio comes back over Bluetooth: dBFS, checked against the Bluetooth limits.
                 Assert.Equal(MeasurementLevelUnits.dBFS, level.resultUnits)
@@ -255,6 +266,15 @@ Namespace MeasurementTests
                 Assert.Equal(MeasurementResultLimitCheckStatus.Fail, level.limitCheckStatus)
                 Assert.Equal(MeasurementResultLimitCheckStatus.Fail, thdn.leftChannelLimitCheckStatus)
                 Assert.Equal(MeasurementResultLimitCheckStatus.Fail, thdn.limitCheckStatus)
+                Assert.Equal(MeasurementResultLimitCheckStatus.Fail, response.limitCheckStatus)
+
+                ' Each sweep is checked afresh: one inside the response limits passes. Start above
+                ' the previous stop frequency.
+                Sweep(cfg, 300, 900)
+                Apply(instrument, cfg)
+                RunOnce(instrument)
+                instrument.GetFrequencyResponseMeasurementResult(response)
+                Assert.Equal(MeasurementResultLimitCheckStatus.Pass, response.limitCheckStatus)
             Finally
                 instrument.Close()
             End Try
