@@ -70,6 +70,7 @@ Namespace MeasurementTests
                 Sweep(cfg, 300, 2700)
                 Apply(instrument, cfg)
                 RunOnce(instrument)
+                Assert.True(TestSet.WaitFor(Function() events.Contains("stopped")))
                 Assert.Equal("started", events.First())
                 Assert.Equal("stopped", events.Last())
                 Assert.Single(events.Where(Function(e) e = "round"))
