@@ -113,7 +113,7 @@ Partial Public Class MT8855
             End Select
             ' Record types other than the three handled above send nothing, but they still count
             ' toward progress.
-            RaiseEvent ProgFlashProgress(Me, New FlashUpdateEventArgs(Serial, FlashUpdateType.ArmProgramming, progressIndex + 1, HexDecoder.HexRecords.Count, 0, 0))
+            RaiseEvent ProgFlashProgress(Me, New FlashUpdateEventArgs(Serial, FlashUpdateType.ArmProgramming, progressIndex, HexDecoder.HexRecords.Count, 0, 0))
 
             If status = StatusCode.TestSetCommsFailure Then
                 mUsbConnection.HandleCommsFailure()

@@ -496,7 +496,7 @@ Partial Public Class MT8855
             ' events, but nothing is flashed for it.
             Select Case filename
                 Case ARM_MAIN_FILE
-                    Me.BootLoadArm(currentCodeFile.ToByteArray)
+                    retStatus = Me.BootLoadArm(currentCodeFile.ToByteArray)
 
                 Case CSR_BC05_MAIN_FILE
                     dfuImage = New DFUFile(currentCodeFile.ToByteArray)
@@ -508,6 +508,7 @@ Partial Public Class MT8855
                         retStatus = StatusCode.FileDataInvalid
                     End If
             End Select
+            If retStatus <> StatusCode.Success Then Exit For
         Next
 
         'Save system version
