@@ -176,7 +176,7 @@ Namespace UpkeepTests
             Assert.Equal(MT8855.StatusCode.FileDataCorrupt, Flash(Function(t, f) t.BootLoad(WriteAfu(f, "V1.30.2_R", HexImage, badCrc:=True)), events, stored))
             Assert.Equal(MT8855.StatusCode.FileDataInvalid, Flash(Function(t, f) t.BootLoad(WriteFile(f, "UPDATE.ZIP", HexImage)), events, stored))
             Assert.Equal(MT8855.StatusCode.FilePathInvalid, Flash(Function(t, f) t.BootLoadArm(Path.Combine(f, "MISSING.HEX")), events, stored))
-            Assert.Equal(MT8855.StatusCode.FileDataCorrupt, Flash(Function(t, f) t.BootLoadArm(WriteFile(f, "MOZART.HEX", badHex)), events, stored))
+            Assert.Equal(MT8855.StatusCode.FileDataCorrupt, Flash(Function(t, f) t.BootLoadArm(WriteFile(f, "MOZART.HEX", BadHex)), events, stored))
             Assert.Equal(MT8855.StatusCode.FileDataInvalid, Flash(Function(t, f) t.BootLoadBC05(WriteFile(f, "MOZART.DFU", HexImage)), events, stored))
             Assert.Empty(events)
         End Sub
@@ -185,7 +185,7 @@ Namespace UpkeepTests
         Public Sub FailedArmPartStopsThePackage()
             Dim events As List(Of FlashUpdateEventArgs) = Nothing, stored As String = Nothing
 
-            Assert.Equal(MT8855.StatusCode.FileDataCorrupt, Flash(Function(t, f) t.BootLoad(WriteAfu(f, "V1.30.2_R", badHex)), events, stored))
+            Assert.Equal(MT8855.StatusCode.FileDataCorrupt, Flash(Function(t, f) t.BootLoad(WriteAfu(f, "V1.30.2_R", BadHex)), events, stored))
             Assert.NotEqual("V1.30.2_R", stored)
             Assert.DoesNotContain(events, Function(e) e.Type = FlashUpdateType.BC05Erasing)
         End Sub
