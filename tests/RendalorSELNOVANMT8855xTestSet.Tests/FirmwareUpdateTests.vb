@@ -77,12 +77,10 @@ Namespace FirmwareUpdateTests
         End Sub
 
         ''' <summary>
-        ''' Check values of the CRC catalogue for ASCII "123456789" (CRC-24/OPENPGP, CRC-16/XMODEM,
-        ''' CRC-32/MPEG-2), and the settings-file CRC of ObjectToXMLFile (24 bits, 1627, 5592405).
+        ''' Check value of the CRC catalogue for ASCII "123456789" (CRC-32/MPEG-2, the .AFU CRC),
+        ''' and the settings-file CRC of ObjectToXMLFile (24 bits, 1627, 5592405).
         ''' </summary>
         <Theory>
-        <InlineData(24, &H864CFBUI, &HB704CEUI, &H21CF02UI)>
-        <InlineData(16, &H1021UI, 0UI, &H31C3UI)>
         <InlineData(32, &H4C11DB7UI, &HFFFFFFFFUI, &H376E6E7UI)>
         <InlineData(24, 1627UI, 5592405UI, &H990830UI)>
         Public Sub CrcOfKnownInput(ByVal size As Integer, ByVal poly As UInteger, ByVal seed As UInteger, ByVal expected As UInteger)

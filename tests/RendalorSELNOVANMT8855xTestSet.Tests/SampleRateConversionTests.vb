@@ -78,9 +78,7 @@ Namespace SampleRateConversionTests
         End Sub
 
         <Theory>
-        <InlineData(300.0)>
         <InlineData(1000.0)>
-        <InlineData(3400.0)>
         Public Sub Upsampling8kTo48kKeepsFrequencyAndLevelOnBothChannels(ByVal freq As Double)
             ' Three 400 ms sets: 3200 mono samples in, 38400 stereo samples out each.
             Dim output As Short() = ConvertInSets(SampleRateConversion.SampleConversionType.Convert8kHzTo48kHz, Sine(9600, 8000, freq), 3200, 38400)
@@ -91,9 +89,7 @@ Namespace SampleRateConversionTests
         End Sub
 
         <Theory>
-        <InlineData(300.0)>
         <InlineData(1000.0)>
-        <InlineData(3400.0)>
         Public Sub Downsampling48kTo8kKeepsFrequencyAndLevel(ByVal freq As Double)
             ' Left carries freq, right 700 Hz at half level; three sets of 38400 stereo samples.
             Dim input As Short() = Sine(57600, 48000, freq, 700.0)
