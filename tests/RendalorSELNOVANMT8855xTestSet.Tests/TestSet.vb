@@ -17,7 +17,7 @@ Friend Module TestSet
         Dim found As UInteger, errCode As UShort, sysErr As UInteger, msg As String = Nothing
         Assert.True(MT8855.FindTestSets(found, errCode, sysErr, msg), msg)
         Assert.Equal(1UI, found)
-        Dim instrument As New MT8855(0)
+        Dim instrument As New MT8855(CByte(0))
         Assert.True(instrument.TestSetConnected)
         Return instrument
     End Function
