@@ -111,13 +111,14 @@ Friend Class ConnectionControl
     Public Event DutInitiatedConnectionRequest(ByVal sender As Object, ByVal e As DutInitiatedConnectionRequestEventArgs)
 
     ''' <summary>
-    ''' Starts with empty inquiry results and history, and no DUT address.
+    ''' Starts with empty inquiry results and history, no DUT address and no DUT connected.
     ''' </summary>
     Public Sub New(ByRef usb As UsbConnection)
         mUsbConnection = usb
         mInquiryResults = New List(Of DutBluetoothInfo)
         mConnectionHistory = New List(Of DutBluetoothInfo)
         mDutBluetoothInformation.Invalidate()
+        mConnectionState = BluetoothConnectionState.Disconnected
     End Sub
 
 

@@ -17,6 +17,7 @@ Public Class ConnectionTests
                          {instrument.Model, instrument.Serial, instrument.SystemVersion, instrument.ArmVersion, instrument.BTVersion})
             Assert.Equal(MT8855.TestSetCompatibilityStatus.Compatible, instrument.TestSetCompatibility)
             Assert.Equal(MT8855.TestSetState.Idle, instrument.CurrentTestSetState)
+            Assert.Equal(MT8855.BluetoothConnectionState.Disconnected, instrument.ConnectionState)
         Finally
             instrument.Close()
         End Try
