@@ -11,16 +11,6 @@ Namespace FirmwareUpdateTests
     Public Class FirmwareUpdateTests
 
         ''' <summary>
-        ''' One Intel HEX line: count, address, type, data and the two's complement checksum.
-        ''' </summary>
-        Private Shared Function HexLine(ByVal address As Integer, ByVal type As Byte, ParamArray data As Byte()) As String
-            Dim raw As New List(Of Byte) From {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), type}
-            raw.AddRange(data)
-            raw.Add(CByte((256 - raw.Sum(Function(b) CInt(b)) Mod 256) Mod 256))
-            Return ":" & String.Concat(raw.Select(Function(b) b.ToString("X2"))) & vbCrLf
-        End Function
-
-        ''' <summary>
         ''' Data at &amp;H0000FFF0 (before any extended address), then at &amp;H08000010 and &amp;H08010000.
         ''' </summary>
         Private Shared Function HexImage() As String
@@ -107,25 +97,9 @@ Namespace FirmwareUpdateTests
             End Try
         End Sub
 
-        ''' <summary>
-        ''' Writes an .AFU file as the README lays it out; a file in corrupt gets a wrong CRC.
-        ''' </summary>
         Private Shared Function WriteAfu(ByVal version As String, ByVal files As Dictionary(Of String, Byte()), ByVal corrupt As String) As String
             Dim fileName As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".AFU")
-            Using writer As New BinaryWriter(File.Create(fileName))
-                writer.Write(Encoding.ASCII.GetBytes("AFU1"))
-                writer.Write(CUShort(version.Length))
-                writer.Write(Encoding.ASCII.GetBytes(version))
-                writer.Write(CUShort(files.Count))
-                For Each entry In files
-                    Dim crc As UInteger = New CRC(32, &H4C11DB7UI).GenerateCRC(entry.Value, &HFFFFFFFFUI)
-                    writer.Write(CUShort(entry.Key.Length))
-                    writer.Write(Encoding.ASCII.GetBytes(entry.Key))
-                    writer.Write(If(entry.Key = corrupt, crc Xor 1UI, crc))
-                    writer.Write(CUInt(entry.Value.Length))
-                    writer.Write(entry.Value)
-                Next
-            End Using
+            File.WriteAllBytes(fileName, AfuBytes(version, files, corrupt))
             Return fileName
         End Function
 

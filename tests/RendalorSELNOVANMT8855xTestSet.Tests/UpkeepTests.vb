@@ -76,13 +76,6 @@ Namespace UpkeepTests
             End Try
         End Sub
 
-        Private Shared Function HexLine(ByVal address As Integer, ByVal type As Byte, ParamArray data As Byte()) As String
-            Dim raw As New List(Of Byte) From {CByte(data.Length), CByte(address >> 8), CByte(address And &HFF), type}
-            raw.AddRange(data)
-            raw.Add(CByte((256 - raw.Sum(Function(b) CInt(b)) Mod 256) Mod 256))
-            Return ":" & String.Concat(raw.Select(Function(b) b.ToString("X2"))) & vbCrLf
-        End Function
-
         Private Shared ReadOnly HexImage As Byte() = Encoding.ASCII.GetBytes(
             HexLine(0, 4, &H8, &H0) & HexLine(0, 0, 1, 2, 3, 4) & HexLine(4, 0, 5, 6) & HexLine(0, 1))
 
@@ -102,21 +95,8 @@ Namespace UpkeepTests
         ''' An .AFU as README.md lays it out, holding MOZART.HEX and MOZART.DFU.
         ''' </summary>
         Private Shared Function WriteAfu(ByVal folder As String, ByVal version As String, ByVal hex As Byte(), Optional ByVal badCrc As Boolean = False) As String
-            Dim stream As New MemoryStream
-            Using writer As New BinaryWriter(stream)
-                writer.Write(Encoding.ASCII.GetBytes("AFU1"))
-                writer.Write(CUShort(version.Length))
-                writer.Write(Encoding.ASCII.GetBytes(version))
-                writer.Write(CUShort(2))
-                For Each entry In {Tuple.Create("MOZART.HEX", hex), Tuple.Create("MOZART.DFU", DfuImage)}
-                    writer.Write(CUShort(entry.Item1.Length))
-                    writer.Write(Encoding.ASCII.GetBytes(entry.Item1))
-                    writer.Write(New CRC(32, &H4C11DB7UI).GenerateCRC(entry.Item2, &HFFFFFFFFUI) Xor If(badCrc, 1UI, 0UI))
-                    writer.Write(CUInt(entry.Item2.Length))
-                    writer.Write(entry.Item2)
-                Next
-            End Using
-            Return WriteFile(folder, "UPDATE.AFU", stream.ToArray())
+            Dim files As New Dictionary(Of String, Byte()) From {{"MOZART.HEX", hex}, {"MOZART.DFU", DfuImage}}
+            Return WriteFile(folder, "UPDATE.AFU", AfuBytes(version, files, If(badCrc, "MOZART.HEX", Nothing)))
         End Function
 
         ''' <summary>
