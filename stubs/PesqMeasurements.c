@@ -1,7 +1,7 @@
 /* PesqMeasurements.c - stand-in for PesqMeasurements.dll, the PESQ engine the MT8855 library
  * calls. It is not the real engine and holds no PESQ algorithm: it is written only from the
- * library's declarations (PESQApi.vb). It answers the version calls and checks the arguments of
- * the two run calls the way the library's error constants describe; as it can score nothing, a
+ * library's declarations (PESQApi.vb). It answers the version call and checks the arguments of
+ * the run call the way the library's error constants describe; as it can score nothing, a
  * run with valid arguments ends with the bare engine error PESQ_ERR and zero scores. */
 #include <stdint.h>
 #include <string.h>
@@ -24,14 +24,11 @@ API void GetDllVersion(char *version)
     }
 }
 
-API int32_t pesqVersion(int32_t lockNumber)
-{
-    return 100;                             /* engine version 1.00 */
-}
-
 /* Sample counts of 0 mean the arrays carry file paths, which the stand-in does not read. */
-static void run(int32_t refN, int32_t degN, int32_t fs, int32_t model, int32_t *err,
-                float *score, float *lq, float *ie, float *p862_2, float *p862_1)
+API void PesqToolRun(const float *refData, int32_t refN, const float *degData, int32_t degN,
+                     int32_t fs, int32_t model, int32_t *errorFlag, float *pesqScore, float *pesqLQ,
+                     float *pesqIe, void *params, float *pesqP862_2, float *pesqP862_1, int32_t *numUtterances,
+                     int32_t lockNumber)
 {
     int32_t e = PESQ_ERR;
     if (fs != 8000 && fs != 16000)
@@ -42,26 +39,11 @@ static void run(int32_t refN, int32_t degN, int32_t fs, int32_t model, int32_t *
         e = PESQ_ERR + PE_FILE_OPEN_READ_ERROR;
     else if (refN < fs / 4 || degN < fs / 4)
         e = PESQ_ERR + PE_INSUFFICIENT_DATA;
-    SET(err, e);
-    SET(score, 0);
-    SET(lq, 0);
-    SET(ie, 0);
-    SET(p862_2, 0);
-    SET(p862_1, 0);
-}
-
-API void PesqCoreRun(const float *refData, int32_t refNumSamples, const float *degData, int32_t degNumSamples,
-                     int32_t freqSampling, int32_t model, int32_t *errorFlag, float *pesqScore, float *pesqLQ,
-                     float *pesqIe, void *params, float *pesqP862_2, float *pesqP862_1, int32_t lockNumber)
-{
-    run(refNumSamples, degNumSamples, freqSampling, model, errorFlag, pesqScore, pesqLQ, pesqIe, pesqP862_2, pesqP862_1);
-}
-
-API void PesqToolRun(const float *refData, int32_t refNumSamples, const float *degData, int32_t degNumSamples,
-                     int32_t freqSampling, int32_t model, int32_t *errorFlag, float *pesqScore, float *pesqLQ,
-                     float *pesqIe, void *params, float *pesqP862_2, float *pesqP862_1, int32_t *numUtterances,
-                     int32_t lockNumber)
-{
-    run(refNumSamples, degNumSamples, freqSampling, model, errorFlag, pesqScore, pesqLQ, pesqIe, pesqP862_2, pesqP862_1);
+    SET(errorFlag, e);
+    SET(pesqScore, 0);
+    SET(pesqLQ, 0);
+    SET(pesqIe, 0);
+    SET(pesqP862_2, 0);
+    SET(pesqP862_1, 0);
     SET(numUtterances, 0);
 }

@@ -229,18 +229,6 @@ API st_t ReadTestSetId(uint8_t ts, char *model, char *serial, char *sysVer, char
     return leave("ReadTestSetId", st);
 }
 
-API st_t ReadPowerOnTestResults(uint8_t ts, int32_t *addrMatch, int32_t *ram, int32_t *radioComms, int32_t *audio)
-{
-    st_t st = begin();
-    if (st == OK) {
-        SET(addrMatch, 1);
-        SET(ram, 1);
-        SET(radioComms, 1);
-        SET(audio, 1);
-    }
-    return leave("ReadPowerOnTestResults", st);
-}
-
 /* Any class library version the library sends is compatible; the numbers are left as sent. */
 API st_t CheckClassLibCompatibility(uint8_t ts, int32_t *compatible, uint16_t *major, uint16_t *minor, uint16_t *release)
 {
@@ -403,9 +391,7 @@ SETTER(SetBluetoothPowerLevel, int32_t, btPower)
 SETTER(SetMonitorSpkrSrc, int32_t, monitorSrc)
 SETTER(SetMonitorSpkrVolume, uint8_t, monitorVol)
 SETTER(SetLcdContrast, uint8_t, lcdContrast)
-SETTER(SetSampleFileRefFreq, uint16_t, sampleRefFreq)
 SETTER(SetPassThroughState, int32_t, passThrough)
-SETTER(SetMeasCorrectionState, int32_t, measCorrection)
 
 API st_t SetAnalogueInputRange(uint8_t ts, int32_t rangingType, uint8_t range)
 {
@@ -536,11 +522,6 @@ static int find_dut(BtAddr a, Dut *found)
     return 0;
 }
 
-static int in_range(BtAddr a)
-{
-    return find_dut(a, NULL);
-}
-
 static int timeout_ms(int units)   /* paging timeout units of 0.625 s */
 {
     return (units ? units : 8) * 625;
@@ -604,7 +585,6 @@ API st_t CancelInquiry(uint8_t ts)
     return leave("CancelInquiry", st);
 }
 
-POSTER(UnpairFromDut, EV_UNPAIRED, 0, 200)
 POSTER(PerformPassThroughCalibration, EV_PASS_CAL, 0, 500)
 /* MT8855_STUB_DUT_REQUEST="0002EE112233" names a DUT in range that asks to connect: while
  * DUT-initiated connections are allowed, its request is reported; accepting connects to it. */
@@ -633,18 +613,6 @@ API st_t AcceptDutInitiatedConnection(uint8_t ts, int32_t state)
     return leave("AcceptDutInitiatedConnection", st);
 }
 
-API st_t PairWithDut(uint8_t ts)
-{
-    st_t st = begin();
-    if (st == OK) {
-        if (in_range(S.dutAddr))
-            post(EV_PAIRED, 0, 800, 0);
-        else
-            post(EV_PAIRED, 1, timeout_ms(S.pagingTimeout), 0);   /* pairing timeout */
-    }
-    return leave("PairWithDut", st);
-}
-
 /* Connects with audio to the DUT set by SetDutAddress when it is in range and then reports its
  * name (an inquiry name event while connected), else pages until the paging timeout and reports
  * a page timeout. */
@@ -669,16 +637,6 @@ API st_t DisconnectFromDut(uint8_t ts)
         post(EV_DISCONNECTED, 0, 200, 0);
     }
     return leave("DisconnectFromDut", st);
-}
-
-API st_t ChangeDutVolume(uint8_t ts, int32_t part, int32_t direction)
-{
-    st_t st = begin();
-    if (st == OK && S.dutConnected && direction == 1 && S.dutVolume < 6)
-        S.dutVolume++;                        /* DUT gain in dB */
-    else if (st == OK && S.dutConnected && direction == 0 && S.dutVolume > -30)
-        S.dutVolume--;
-    return leave("ChangeDutVolume", st);
 }
 
 /* The command text is not read: the library may pass it without a terminating NUL. */

@@ -21,7 +21,7 @@ enum { OK = 0, NOT_CONNECTED = 2, SYS_ERROR = 3, BAD_PASSWORD = 8, RX_TIMEOUT = 
 
 /* UsbEventId values the stand-in raises */
 enum {
-    EV_INQUIRY = 0, EV_PAIRED = 1, EV_UNPAIRED = 2, EV_CONNECTED = 3, EV_DISCONNECTED = 4, EV_AT_CMD = 6,
+    EV_INQUIRY = 0, EV_CONNECTED = 3, EV_DISCONNECTED = 4, EV_AT_CMD = 6,
     EV_MEAS_DATA = 8, EV_MEAS_STOPPED = 10, EV_PROFILE_DONE = 11, EV_DUT_REQUEST = 14, EV_ROUND_DONE = 15,
     EV_PASS_CAL = 16, EV_MEAS_STARTED = 17, EV_PESQ_AUTO_STOPPED = 23, EV_PESQ_MANUAL_STOPPED = 25
 };
@@ -67,12 +67,12 @@ typedef struct {
     char model[8], serial[8], sysVer[19], bootVer[19];
     /* audio routing and levels */
     int btMode, inputType, analogueFs, audioType, phantom, rangeAuto, range, outputType, passThrough;
-    int speakermV, lineOutmV, btPeak, fsLineInmV, monitorSrc, monitorVol, lcdContrast, sampleRefFreq;
-    int calEnabled[2], calRecords[2], measCorrection;
+    int speakermV, lineOutmV, btPeak, fsLineInmV, monitorSrc, monitorVol, lcdContrast;
+    int calEnabled[2], calRecords[2];
     /* Bluetooth */
     int btPower, inqNames, maxInq, inqTimeout, inqFilter, profile, a2dpRole, a2dpFs, hsRole, ring;
     int scoPkt, scoVoice, dutPart, tsFn, pairing, pagingTimeout, connTimeout, allowDutConn;
-    int inquiring, dutConnected, dutVolume;
+    int inquiring, dutConnected;
     char passKey[17];
     BtAddr dutAddr;
     /* measurements */

@@ -86,7 +86,7 @@ static double harmonic(Tone t, double f, int k)
 static Tone tone(int ch, double f, double v)
 {
     Tone t = { 0, noise(), 0, 0, 0 };
-    double drive = v * pow(10, S.dutVolume / 20.0) * (ch ? 0.97 : 1.0), h;
+    double drive = v * (ch ? 0.97 : 1.0), h;
     int k, last = S.thd.harmonicSelection == 0 ? S.thd.numHarmonics + 1 : 20;
     if ((S.btMode && !S.dutConnected) || (!rx_digital() && S.inputType == 0) || response(f) <= 0)
         return t;                           /* no audio path: noise only */
