@@ -319,7 +319,7 @@ namespace BlueStart {
                     }
                     System.Console.Write("Connecting ");
 
-                    // The state is polled every 500 ms until it leaves eConnecting. The loop has
+                    // The state is polled every 500 ms until it leaves Connecting. The loop has
                     // no timeout, so if the instrument never leaves that state the program waits
                     // here indefinitely.
                     while (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.Connecting) {
@@ -331,7 +331,7 @@ namespace BlueStart {
                     }
                     System.Console.WriteLine();
 
-                    // Any state other than eConnected after the wait counts as a failed attempt.
+                    // Any state other than Connected after the wait counts as a failed attempt.
                     // The user can then stop or retry, and a retry runs a new inquiry rather than
                     // reconnecting to the same address.
                     if (instrument.CurrentTestSetState == Rendalor.SELNOVAN.MT8855x.TestSet.MT8855.TestSetState.Connected) {

@@ -76,7 +76,7 @@ Class FftMeasConfiguration
     End Sub
 
     Friend Function SendConfigToTestSet() As MT8855.StatusCode
-        ' Nothing is sent unless the unit is connected and its code type is not MT8852B_YB.
+        ' Nothing is sent unless the unit is connected and its CodeType is not 66.
         If (mUsbConnection.Connected = False Or MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             Return MT8855.StatusCode.NoTestSetConnected
         End If

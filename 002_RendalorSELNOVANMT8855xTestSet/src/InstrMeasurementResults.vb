@@ -1391,7 +1391,11 @@ Friend Class InstrMeasurementResults
             'populate left and right reference results
             If result.pointNum = 0 Then
                 'reference result, which starts a sweep: no point has been checked yet
-                mFrequencyResponseMeasurementResult.limitCheckStatus = If(measurementParametersLimitsEnabled, MeasurementResultLimitCheckStatus.Pass, MeasurementResultLimitCheckStatus.Disabled)
+                If measurementParametersLimitsEnabled Then
+                    mFrequencyResponseMeasurementResult.limitCheckStatus = MeasurementResultLimitCheckStatus.Pass
+                Else
+                    mFrequencyResponseMeasurementResult.limitCheckStatus = MeasurementResultLimitCheckStatus.Disabled
+                End If
                 mFrequencyResponseMeasurementResult.leftChannelReference = ConvertLevelMeasurementReferenceResult(result.leftValue)
                 ' The right reference is converted even for mono results.
                 mFrequencyResponseMeasurementResult.rightChannelReference = ConvertLevelMeasurementReferenceResult(result.rightValue)

@@ -314,8 +314,8 @@ Friend Class SinadMeasConfiguration
 
         'check if the test set is connected
         If (Not mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
-            ' Either no connection or an id that CodeType classifies as a standard return code
-            ' counts as no test set. Nothing is sent in that case.
+            ' Either no connection or a test set whose CodeType is 66 counts as no test set.
+            ' Nothing is sent in that case.
             Return MT8855.StatusCode.NoTestSetConnected
         End If
 

@@ -365,8 +365,8 @@ Friend Class StereoSeparationMeasConfiguration
             Dim cfg As StereoSeparationMeasCfg
             Dim statusCode As MT8855.StatusCode
 
-            ' An MT8852 is reported as NoTestSetConnected, because this command is sent only to
-            ' other models.
+            ' A test set whose CodeType is 66 is reported as NoTestSetConnected, and nothing is
+            ' sent to it.
             If Not (mUsbConnection.Connected) Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
                 statusCode = MT8855.StatusCode.NoTestSetConnected
             Else

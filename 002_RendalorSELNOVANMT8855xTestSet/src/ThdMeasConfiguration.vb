@@ -457,7 +457,7 @@ Friend Class ThdMeasConfiguration
         Dim config As ThdMeasCfg
         Dim statusCode As MT8855.StatusCode
 
-        ' An incompatible firmware/hardware pair is reported the same way as no connection.
+        ' A test set whose CodeType is 66 is reported the same way as no connection.
         If Not mUsbConnection.Connected Or (MT8855.CodeType(mUsbConnection.TestSetId) = 66) Then
             statusCode = MT8855.StatusCode.NoTestSetConnected
         Else

@@ -320,7 +320,7 @@ Friend Class ThdPlusNMeasConfiguration
         Dim configVals As MT8855xDriverAPI.ThdPlusNMeasCfg
 
         ' The command needs both a live connection and a known test set ID code type.
-        If Not mUsbConnection.Connected Or MT8855.CodeType(mUsbConnection.TestSetId) = 66 Then
+        If Not mUsbConnection.Connected Or mUsbConnection.TestSetId = TestSet.Identification.IdentificationHelper.IdentificationCodeType.CODE_UNKNOWN Then
             Return MT8855.StatusCode.NoTestSetConnected
         End If
 

@@ -607,7 +607,7 @@ Friend Class ThdPlusNvsFreqMeasConfiguration
 
         Dim cmdStatus As MT8855xDriverAPI.UsbCmdStatusCode
 
-        ' An IQ-only test set is reported as not connected, and nothing is sent to it.
+        ' A test set whose CodeType is 66 is reported as not connected, and nothing is sent to it.
         If Not mUsbConnection.Connected Or MT8855.CodeType(mUsbConnection.TestSetId) = 66 _
         Then
             Return MT8855.StatusCode.NoTestSetConnected
