@@ -60,8 +60,6 @@ Friend Class SampleRateConversion
                 Setup(147, 160, 2, 2)
             Case SampleConversionType.Convert8kHzStereoTo8kHzMono
                 Setup(1, 1, 2, 1)
-            Case Else
-                Throw New ArgumentOutOfRangeException("conversionType")
         End Select
     End Sub
 

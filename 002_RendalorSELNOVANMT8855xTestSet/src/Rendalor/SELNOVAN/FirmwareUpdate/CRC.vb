@@ -14,9 +14,6 @@ Namespace Global.Rendalor.SELNOVAN.FirmwareUpdate
         ''' <param name="size">Width of the CRC in bits, 1 to 32.</param>
         ''' <param name="polynomial">Generator polynomial without its top (x^size) term.</param>
         Public Sub New(ByVal size As Integer, ByVal polynomial As UInt32)
-            If size < 1 OrElse size > 32 Then
-                Throw New ArgumentOutOfRangeException("size", size, "The CRC size must be 1 to 32 bits.")
-            End If
             mSize = size
             mMask = If(size = 32, UInt32.MaxValue, (1UI << size) - 1UI)
             mPolynomial = polynomial And mMask

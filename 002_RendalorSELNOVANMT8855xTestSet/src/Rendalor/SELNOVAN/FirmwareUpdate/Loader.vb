@@ -14,10 +14,9 @@ Namespace Global.Rendalor.SELNOVAN.FirmwareUpdate
 
         Public Enum StatusCode
             Success
-            FileNotFound
             ''' <summary>
-            ''' The file could not be read, or does not follow the layout (wrong magic, truncated,
-            ''' trailing bytes, a name used twice).
+            ''' The file could not be found or read, or does not follow the layout (wrong magic,
+            ''' truncated, trailing bytes, a name used twice).
             ''' </summary>
             FileCorrupt
         End Enum
@@ -36,8 +35,6 @@ Namespace Global.Rendalor.SELNOVAN.FirmwareUpdate
         End Property
 
         Public Function ReadUpdateFile(ByVal fileName As String) As StatusCode
-            If Not File.Exists(fileName) Then Return StatusCode.FileNotFound
-
             Try
                 Using reader As New BinaryReader(File.OpenRead(fileName))
                     Dim stream As Stream = reader.BaseStream
@@ -61,7 +58,8 @@ Namespace Global.Rendalor.SELNOVAN.FirmwareUpdate
                     mPackage = New Package(version, files)
                 End Using
             Catch ex As IOException
-                ' EndOfStreamException (a truncated file) is an IOException too.
+                ' A missing file or folder, and EndOfStreamException (a truncated file), are
+                ' IOExceptions too.
                 Return StatusCode.FileCorrupt
             Catch ex As UnauthorizedAccessException
                 Return StatusCode.FileCorrupt
