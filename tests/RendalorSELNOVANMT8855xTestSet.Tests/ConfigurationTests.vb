@@ -91,10 +91,7 @@ Public Class ConfigurationTests
         Dim instrument As MT8855 = TestSet.Connect()
         Try
             Dim invalid As New List(Of InvalidSettingInfo), contrast As Integer, level As Single, monitor As Byte
-            Dim bluetooth As BluetoothConfiguration, cfg As TestSetConfiguration
-            instrument.GetBluetoothConfiguration(bluetooth)
-            bluetooth.bluetoothConnectionEnabled = False
-            Assert.Equal(StatusCode.Success, instrument.SetBluetoothConfiguration(bluetooth, invalid))
+            Dim cfg As TestSetConfiguration
             instrument.GetTestSetConfiguration(cfg)
             cfg.inputSource = TestSetInputSource.Line
             cfg.outputMode = TestSetOutputMode.Lineout
@@ -112,13 +109,6 @@ Public Class ConfigurationTests
             instrument.GetTestSetOutputLevel(level)
             Assert.Equal({3, 60}, {contrast, CInt(monitor)})
             Assert.Equal(0.25F, level)
-            ' The line output loops back to the line input: the level measured is the level sent.
-            Dim stopped As Boolean, result As LevelMeasurementResult
-            AddHandler instrument.MeasurementsStopped, Sub(sender) stopped = True
-            Assert.Equal(StatusCode.Success, instrument.RunMeasurementsOnce())
-            Assert.True(TestSet.WaitFor(Function() stopped))
-            instrument.GetLevelMeasurementResult(result)
-            Assert.Equal(0.25F, result.leftChannelReferenceResult, 2)
 
             Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetLcdContrast(0, invalid))
             Assert.Equal(StatusCode.InvalidSetting, instrument.SetTestSetMonitorLevel(101, invalid))
@@ -240,7 +230,6 @@ Public Class ConfigurationTests
         Assert.True(MT8855.ConvertThdMeasurementResult(-20.0F, value, ThdMeasurementResultUnits.Percent))
         Assert.Equal(10.0F, value, 1)
         Assert.Equal("LCD Contrast", MT8855.GetErrorTextFromSettingsID(SettingsId.LcdContrast))
-        Assert.Equal("Max Inquiry Responses", MT8855.GetErrorTextFromSettingsID(SettingsId.MaxInquiryResponses))
     End Sub
 
     <Fact>

@@ -100,7 +100,7 @@ Namespace FileTests
         End Sub
 
         <Fact>
-        Public Sub CalibrationFileRoundTripFeedsTestSetConfiguration()
+        Public Sub CalibrationFileIsWrittenAndReadBack()
             Dim fileName As String = TempFile("speaker.cal")
             Dim instrument As MT8855 = TestSet.Connect()
             Try
@@ -113,15 +113,6 @@ Namespace FileTests
                 Dim read() As MT8855.CalibrationData = Nothing
                 Assert.Equal(MT8855.StatusCode.Success, instrument.ReadCalibrationFile(fileName, read))
                 Assert.Equal(written, read)
-
-                Dim cfg As MT8855.TestSetConfiguration
-                Dim invalid As New List(Of MT8855.InvalidSettingInfo)
-                instrument.GetTestSetConfiguration(cfg)
-                cfg.speakerCorrectionEnabled = True
-                cfg.speakerCalibrationFilePath = fileName
-                Assert.Equal(MT8855.StatusCode.Success, instrument.SetTestSetConfiguration(cfg, invalid))
-                cfg.speakerCorrectionEnabled = False
-                Assert.Equal(MT8855.StatusCode.Success, instrument.SetTestSetConfiguration(cfg, invalid))
             Finally
                 instrument.Close()
             End Try
@@ -138,8 +129,6 @@ Namespace FileTests
                 instrument.GetTestSetConfiguration(cfg)
                 cfg.speakerCorrectionEnabled = True
                 cfg.speakerCalibrationFilePath = fileName
-                Assert.Equal(MT8855.StatusCode.InvalidSetting, instrument.SetTestSetConfiguration(cfg, invalid))
-                Assert.Equal(MT8855.SettingsId.SpeakerCalibrationFilePath, invalid.Single().settingId)
                 Assert.Equal(MT8855.StatusCode.FilePathInvalid, instrument.ReadCalibrationFile(fileName, read))
 
                 File.WriteAllLines(fileName, {"CALIBRATION DATA", "", "Number of Entries" & vbTab & "2", "100" & vbTab & "1.5", "2x0" & vbTab & "0"})

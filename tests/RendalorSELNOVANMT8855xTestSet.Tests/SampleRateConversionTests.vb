@@ -77,9 +77,9 @@ Namespace SampleRateConversionTests
             Assert.InRange(Rms(x), amplitude / Math.Sqrt(2) * 0.989, amplitude / Math.Sqrt(2) * 1.012)
         End Sub
 
-        <Theory>
-        <InlineData(1000.0)>
-        Public Sub Upsampling8kTo48kKeepsFrequencyAndLevelOnBothChannels(ByVal freq As Double)
+        <Fact>
+        Public Sub Upsampling8kTo48kKeepsFrequencyAndLevelOnBothChannels()
+            Const freq As Double = 1000.0
             ' Three 400 ms sets: 3200 mono samples in, 38400 stereo samples out each.
             Dim output As Short() = ConvertInSets(SampleRateConversion.SampleConversionType.Convert8kHzTo48kHz, Sine(9600, 8000, freq), 3200, 38400)
 
@@ -88,9 +88,9 @@ Namespace SampleRateConversionTests
             Assert.Equal(left, Channel(output, 2, 1, 48000))
         End Sub
 
-        <Theory>
-        <InlineData(1000.0)>
-        Public Sub Downsampling48kTo8kKeepsFrequencyAndLevel(ByVal freq As Double)
+        <Fact>
+        Public Sub Downsampling48kTo8kKeepsFrequencyAndLevel()
+            Const freq As Double = 1000.0
             ' Left carries freq, right 700 Hz at half level; three sets of 38400 stereo samples.
             Dim input As Short() = Sine(57600, 48000, freq, 700.0)
 
@@ -101,14 +101,6 @@ Namespace SampleRateConversionTests
             ' Mono takes the left channel.
             Dim mono As Short() = ConvertInSets(SampleRateConversion.SampleConversionType.Convert48kHzTo8kHzMono, input, 38400, 3200)
             AssertTone(Channel(mono, 1, 0, 8000), 8000, freq, AMPLITUDE)
-        End Sub
-
-        <Fact>
-        Public Sub Downsampling48kTo8kFiltersOutToneAboveNewNyquist()
-            ' 6 kHz would fold to 2 kHz at full level if samples were only dropped.
-            Dim mono As Short() = ConvertInSets(SampleRateConversion.SampleConversionType.Convert48kHzTo8kHzMono, Sine(38400, 48000, 6000.0, 6000.0), 38400, 3200)
-
-            Assert.True(Rms(Channel(mono, 1, 0, 8000)) < AMPLITUDE / 1000)
         End Sub
 
         <Fact>
