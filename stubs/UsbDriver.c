@@ -515,8 +515,7 @@ static int find_dut(BtAddr a, Dut *found)
     int i, n = load_duts(d, MAX_DUTS);
     for (i = 0; i < n; i++)
         if (d[i].addr.lap == (a.lap & 0xFFFFFF) && d[i].addr.uap == a.uap && d[i].addr.nap == a.nap) {
-            if (found)
-                *found = d[i];
+            *found = d[i];
             return 1;
         }
     return 0;
@@ -659,27 +658,19 @@ POSTER(StartPesqAutoCalibration, EV_PESQ_AUTO_STOPPED, 0, 100)
 POSTER(StartPesqManualCalibration, EV_PESQ_MANUAL_STOPPED, 0, 100, uint16_t fullScaleVoltage)
 
 /* No calibration ever completes, so there is no result to read. */
-API st_t ReadPesqAutoCalibrationResults(uint8_t ts, PesqAutoCal *r)
+static st_t no_cal_result(const char *fn, void *r, size_t size)
 {
     st_t st = begin();
     if (st == OK) {
         if (r)
-            memset(r, 0, sizeof *r);
+            memset(r, 0, size);
         st = FAILURE;
     }
-    return leave("ReadPesqAutoCalibrationResults", st);
+    return leave(fn, st);
 }
 
-API st_t ReadPesqManualCalibrationResults(uint8_t ts, PesqManualCal *r)
-{
-    st_t st = begin();
-    if (st == OK) {
-        if (r)
-            memset(r, 0, sizeof *r);
-        st = FAILURE;
-    }
-    return leave("ReadPesqManualCalibrationResults", st);
-}
+API st_t ReadPesqAutoCalibrationResults(uint8_t ts, PesqAutoCal *r) { return no_cal_result("ReadPesqAutoCalibrationResults", r, sizeof *r); }
+API st_t ReadPesqManualCalibrationResults(uint8_t ts, PesqManualCal *r) { return no_cal_result("ReadPesqManualCalibrationResults", r, sizeof *r); }
 
 API st_t ReadPesqLockCode(uint8_t ts, uint32_t *lockCode)
 {
