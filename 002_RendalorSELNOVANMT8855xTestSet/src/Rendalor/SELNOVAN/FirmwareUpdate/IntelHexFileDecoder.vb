@@ -29,10 +29,7 @@ Namespace Global.Rendalor.SELNOVAN.FirmwareUpdate
                 If line.Length = 0 Then Continue For
 
                 Dim record As IntelHexRecord = DecodeRecord(line)
-                If record Is Nothing Then
-                    mHexRecords.Clear()
-                    Return False
-                End If
+                If record Is Nothing Then Exit For
                 mHexRecords.Add(record)
                 If record.Type = IntelHexRecord.RecordType.EndOfFileRecord Then
                     mValid = True
