@@ -57,24 +57,12 @@ Namespace FirmwareUpdateTests
             Assert.Equal(&H376E6E7UI, New CRC(32, &H4C11DB7UI).GenerateCRC(Encoding.ASCII.GetBytes("123456789"), &HFFFFFFFFUI))
         End Sub
 
-        Private Shared Function WriteAfu(ByVal version As String, ByVal files As Dictionary(Of String, Byte()), ByVal corrupt As String) As String
-            Dim fileName As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".AFU")
-            File.WriteAllBytes(fileName, AfuBytes(version, files, corrupt))
-            Return fileName
-        End Function
-
-        Private Shared Function AfuFiles() As Dictionary(Of String, Byte())
-            Return New Dictionary(Of String, Byte()) From {
-                {"MOZART.HEX", Encoding.ASCII.GetBytes(HexImage())},
-                {"MOZART.DFU", New Byte() {1, 2, 3}}}
-        End Function
-
         <Fact>
         Public Sub MalformedAfuIsRefused()
-            Dim fileName As String = WriteAfu("1.29.0.18", AfuFiles(), Nothing)
+            Dim fileName As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".AFU")
+            Dim bytes As Byte() = AfuBytes("1.29.0.18", New Dictionary(Of String, Byte()) From {{"MOZART.DFU", New Byte() {1, 2, 3}}}, Nothing)
+            File.WriteAllBytes(fileName, bytes.Take(bytes.Length - 1).ToArray())
             Try
-                Dim bytes As Byte() = File.ReadAllBytes(fileName)
-                File.WriteAllBytes(fileName, bytes.Take(bytes.Length - 1).ToArray())
                 Assert.Equal(Loader.StatusCode.FileCorrupt, New Loader().ReadUpdateFile(fileName))
             Finally
                 File.Delete(fileName)
