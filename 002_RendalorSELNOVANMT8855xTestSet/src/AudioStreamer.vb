@@ -131,7 +131,7 @@ Friend Class AudioStreamer
         Get
             ' Returns Nothing while capture is still running, so callers only ever see the
             ' finished recording. The result is a separate array, not the internal buffer.
-            If (mRxStreaming = True) OrElse (mRxSampleBuffer.Count = 0) Then
+            If (mRxStreaming = True) OrElse (mRxSampleBuffer Is Nothing) OrElse (mRxSampleBuffer.Count = 0) Then
                 Return Nothing
             Else
                 Dim tempSampleBuffer(mRxSampleBuffer.Count - 1) As Short
@@ -326,7 +326,7 @@ Friend Class AudioStreamer
             ' Round up to whole silence sets. With a 1000 ms lag: 842 \ 400 = 2, remainder 42,
             ' so 3 sets.
             mTxNumSetsOfSilence = (CInt(mLagTime_ms) - lagTimeRemainder) \ (TIME_FRAME_MSEC * NUM_TIME_FRAMES)
-            If (CInt(mLagTime_ms) - lagTimeRemainder) Mod (TIME_FRAME_MSEC * NUM_TIME_FRAMES) <> 0 Then
+            If (CInt(mLagTime_ms) - lagTimeRemainder) Mod (TIME_FRAME_MSEC * NUM_TIME_FRAMES) > 0 Then
                 mTxNumSetsOfSilence += 1
             End If
 
@@ -516,7 +516,8 @@ Friend Class AudioStreamer
             End If
         End If
 
-        SendAudioSamples(mUsbConnection.TestSetId, mTxSampleSetType, mTxSampleSetActualLength, mTxSampleBuffer)
+        Dim txReply As UsbCmdStatusCode = SendAudioSamples(mUsbConnection.TestSetId, mTxSampleSetType, mTxSampleSetActualLength, mTxSampleBuffer)
+        If (txReply <> UsbCmdStatusCode.Success) Then Return Status.TestSetCommsFailure
         mNumSetsTx += 1
 
         ' The test set is told the stream ends with a Last or Only set, so transmit stops
@@ -595,8 +596,8 @@ Friend Class AudioStreamer
                         Dim fileNameWithoutExt As String = System.IO.Path.GetFileNameWithoutExtension(mDestFileName)
                         Dim fileExt As String = System.IO.Path.GetExtension(mDestFileName)
                         ' For example, dir\rec.wav becomes dir\rec_L.wav and dir\rec_R.wav.
-                        Dim destFilenameL As String = String.Format("{0}\{1}{2}{3}", directoryName, fileNameWithoutExt, "_L", fileExt)
-                        Dim destFilenameR As String = String.Format("{0}\{1}{2}{3}", directoryName, fileNameWithoutExt, "_R", fileExt)
+                        Dim destFilenameL As String = System.IO.Path.Combine(directoryName, fileNameWithoutExt & "_L" & fileExt)
+                        Dim destFilenameR As String = System.IO.Path.Combine(directoryName, fileNameWithoutExt & "_R" & fileExt)
 
                         'Save dual rx audio samples to 2 separate mono channel files
                         'This is different to analogue mono single channel and analogue mono cross-connect single channel
@@ -644,7 +645,7 @@ Friend Class AudioStreamer
         If writer.IsValid = False Then
             Select Case writer.StatusCode
                 Case WavFileBase.Status.NullFileName, WavFileBase.Status.InvalidFileName, WavFileBase.Status.InvalidFileNameFormat
-                    Return Status.InvalidSrcFileName
+                    Return Status.InvalidDestFileName
                 Case WavFileBase.Status.DirectoryNotFound, WavFileBase.Status.FileDoesNotExist
                     Return Status.FileDoesNotExist
                 Case WavFileBase.Status.FilePathTooLong
