@@ -234,9 +234,9 @@ Friend Class ConnectionControl
             Next
             mConnectionHistory.Item(0) = mDutBluetoothInformation
         Else
-            ' Below the limit, a new address is appended at the end instead of inserted at the
-            ' front.
-            mConnectionHistory.Add(mDutBluetoothInformation)
+            ' Below the limit, a new address is inserted at the front, so the newest entry
+            ' comes first.
+            mConnectionHistory.Insert(0, mDutBluetoothInformation)
         End If
 
     End Sub
