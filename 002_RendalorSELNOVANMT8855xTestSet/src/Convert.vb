@@ -103,6 +103,7 @@ Friend NotInheritable Class Convert
             units = "s"
         Else
             units = "ms"
+            secs = secs * 1000.0F
         End If
         Return String.Format("{0:F3} {1}", secs, units)
     End Function
