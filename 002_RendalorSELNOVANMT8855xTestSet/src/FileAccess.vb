@@ -424,7 +424,7 @@ Friend Class FileAccess
         separatorString = New Char(0) {}
         lineExportSymbol = Chr(Asc(vbTab)).ToString
         separatorString(0) = lineExportSymbol.ToCharArray(0, 1)(0)
-        valueString = dataLine.Split(separatorString)
+        valueString = If(dataLine, String.Empty).Split(separatorString)
         ' Exactly one tab is allowed; a trailing tab splits the line into three fields and is
         ' rejected.
         If Not (valueString.Length = 2) Then
@@ -434,7 +434,10 @@ Friend Class FileAccess
             Return retStatus
         Else
             ' Only the second field is used; the label before the tab is not checked.
-            capasity = Integer.Parse(valueString(1))
+            If Not Integer.TryParse(valueString(1), capasity) Then
+                StreamReader.Close()
+                Return MT8855.StatusCode.FileDataCorrupt
+            End If
             'DataPoints per channel has to be equal to this value
         End If
 
@@ -448,7 +451,7 @@ Friend Class FileAccess
             separatorString = New Char(0) {}
             lineExportSymbol = Chr(Asc(vbTab)).ToString
             separatorString(0) = lineExportSymbol.ToCharArray(0, 1)(0)
-            tValuePairstring = dataLine.Split(separatorString)
+            tValuePairstring = If(dataLine, String.Empty).Split(separatorString)
             If (tValuePairstring.Length = 2) Then
                 'line is read and have valid keys
                 If (IsNumeric(tValuePairstring(0)) And IsNumeric(tValuePairstring(1))) Then
@@ -488,7 +491,7 @@ Friend Class FileAccess
         Try
             ' A StreamWriter opened with only a path overwrites an existing file instead of
             ' appending.
-            Dim StreamWriter As StreamWriter = New StreamWriter(filePath)
+            Using StreamWriter As StreamWriter = New StreamWriter(filePath)
 
             ' write some dummy header information
             StreamWriter.WriteLine(mCalibrationFileHeader)
@@ -497,7 +500,7 @@ Friend Class FileAccess
             StreamWriter.WriteLine(mCalibrationColumHeader)
 
             'write number of entries
-            StreamWriter.WriteLine("Number of Entries{0}{1}", vbTab, calibrationData.Length)
+            StreamWriter.WriteLine("Number of Entries{0}{1}", vbTab, If(calibrationData Is Nothing, 0, calibrationData.Length))
 
             If Not IsNothing(calibrationData) Then
                 For index = 0 To calibrationData.Length - 1
@@ -507,6 +510,7 @@ Friend Class FileAccess
             End If
 
             StreamWriter.Close()
+            End Using
         Catch ex As IOException
             'File getting wrriten or already open
             Return MT8855.StatusCode.FilePathInvalid
@@ -650,6 +654,9 @@ Friend Class FileAccess
                 File.WriteAllBytes(filePath, stream.ToArray)
             Case mCsvFileExtension
                 File.WriteAllBytes(filePath, stream.ToArray)
+            Case Else
+                stream.Close()
+                Return MT8855.StatusCode.FilePathInvalid
         End Select
 
         ' The export functions hand ownership of the stream to this method, which closes it
