@@ -726,6 +726,10 @@ Friend Class FreqResponseMeasConfiguration
         End If
 
         'validate frequency list
+        If Not IsNothing(newCfg.frequencyList) AndAlso newCfg.sweepType <> MT8855.FrequencyResponseMeasurementSweepType.Swept AndAlso newCfg.frequencyList.Length > NUM_FREQ_STEPS_MAX_DEFAULT + 1 Then
+            invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseFrequencyList, MT8855.SettingsStatusCode.NotAllowed, " has too many entries. Try reducing the number of entries.", Nothing))
+            allSettingsValid = False
+        End If
         If Not IsNothing(newCfg.frequencyList) Then
             ' A Nothing list is skipped and counts as valid. SetConfiguration later stores it as
             ' an empty list.
@@ -896,11 +900,11 @@ Friend Class FreqResponseMeasConfiguration
                 allSettingsValid = False
             End If
             If Not ValidateStartStopFrequencyValid(newLimits.LowerSegment2StartFrequency, newLimits.LowerSegment2StopFrequency) Then
-                invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseUpperSegment2StartAndStopFrequency, MT8855.SettingsStatusCode.OrderIncorrect, Nothing, Nothing))
+                invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseLowerSegment2StartAndStopFrequency, MT8855.SettingsStatusCode.OrderIncorrect, Nothing, Nothing))
                 allSettingsValid = False
             End If
             If Not ValidateStartStopFrequencyValid(newLimits.LowerSegment3StartFrequency, newLimits.LowerSegment3StopFrequency) Then
-                invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseUpperSegment3StartAndStopFrequency, MT8855.SettingsStatusCode.OrderIncorrect, Nothing, Nothing))
+                invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseLowerSegment3StartAndStopFrequency, MT8855.SettingsStatusCode.OrderIncorrect, Nothing, Nothing))
                 allSettingsValid = False
             End If
 
@@ -944,6 +948,8 @@ Friend Class FreqResponseMeasConfiguration
             End If
 
             'determine if the lower limits will fit the new upper limits and determine the constraints if they don't work 
+            Dim savedLimits As MT8855.FrequencyResponseMeasurementLimits
+            GetMeasurementLimits(savedLimits)
             If (True = mLimits.SetLimits(newLimits)) Then
                 ' segmentId is read after this call to pick the segment pair to report. Values 0,
                 ' 1 and 2 map to segments 1, 2 and 3. SetLimits is called here, during validation,
@@ -974,6 +980,7 @@ Friend Class FreqResponseMeasConfiguration
                 End If
                 'if the limits are set ok and the limits are validated ok, then we are done and can return true
             End If
+            mLimits.SetLimits(savedLimits)
 
         End If
 
@@ -1120,8 +1127,8 @@ Friend Class FreqResponseMeasConfiguration
         ReDim cfg.freqList(200)  'werid work around to deal with the fact that redim preserve does not seem to work on a zero length array (if you try it crashes your application)
         ' A sweep reports NumberOfFreqSteps + 1 points, because steps count the gaps between
         ' points: 50 steps give 51 frequencies at indices 0 to 50. In list mode the stored list is
-        ' copied as is, and numFreqs is its length. A list longer than the 201 slots makes
-        ' Array.Copy throw an ArgumentException.
+        ' copied as is, and numFreqs is its length. Validation refuses a list longer than the 201
+        ' slots.
         If SweepType = MT8855.FrequencyResponseMeasurementSweepType.Swept Then
             'calculate the list of frequencies
             If (FrequencyScale = MT8855.FrequencyResponseMeasurementFrequencyScale.Linear) Then
