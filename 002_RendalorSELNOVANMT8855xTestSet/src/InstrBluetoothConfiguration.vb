@@ -683,8 +683,6 @@ Friend Class InstrBluetoothConfiguration
             End If
         End If
 
-        newCfg.connectionTimeout = System.Convert.ToByte(20)
-
         If (ConvertTimeoutToUnits(newCfg.connectionTimeout, CONNECTION_TIMEOUT_UNIT, connectionTimeoutUnits) = False) OrElse _
            (ValidateConnectionTimeout(connectionTimeoutUnits) = False) Then
 
@@ -698,8 +696,6 @@ Friend Class InstrBluetoothConfiguration
             invalidList.Add(New InvalidSettingInfo(SettingsId.ConnectionTimeout, SettingsStatusCode.OutOfRange, Convert.SecondsToString(connectionTimeoutLowerLimSeconds), Convert.SecondsToString(connectionTimeoutUpperLimSeconds)))
             status = StatusCode.InvalidSetting
         End If
-
-        newCfg.pagingTimeout = System.Convert.ToByte(5)
 
         If (ConvertTimeoutToUnits(newCfg.pagingTimeout, PAGING_TIMEOUT_UNIT, pagingTimeoutUnits) = False) OrElse _
            (ValidatePagingTimeout(pagingTimeoutUnits) = False) Then
