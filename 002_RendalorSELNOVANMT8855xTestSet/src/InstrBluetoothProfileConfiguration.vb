@@ -684,10 +684,11 @@ Friend Class InstrBluetoothProfileConfiguration
 			'Look for the end of the MT8852 Driver Settings configuration During the read, watch
 			'for the data elements and read them into the data structure.
 			Dim settingCount As Integer = 1
-			' settingCount counts every node Read returns, including end elements and
-			' whitespace, not only the four settings. The loop stops at a node named
-			' AdvancedScoConfiguration or once the count passes 4.
-			Do While (xmlReader.Read And settingCount <= mAdvancedScoConfigMaxElements)
+			' settingCount counts only element nodes, so whitespace and end elements do not
+			' use up the count. The loop stops at a node named AdvancedScoConfiguration or
+			' once more elements than the four settings have been read.
+			Do While (xmlReader.Read And settingCount <= mAdvancedScoConfigMaxElements + 1)
+				If (xmlReader.NodeType = XmlNodeType.Element) Then settingCount += 1
 				Select Case xmlReader.Name
 					Case mAdvancedScoConfigDutMicLevelElementName
 						' CByte throws on text that is not a number or lies outside 0 to 255.
@@ -707,7 +708,6 @@ Friend Class InstrBluetoothProfileConfiguration
 					Case mAdvancedScoConfigElementName	' Stop reading when the end of the grouping is reached
 						Exit Do
 				End Select
-				settingCount += 1
 			Loop
 		Catch ex As Exception
 			Return StatusCode.FileDataCorrupt
