@@ -963,7 +963,7 @@ Friend Class InstrMeasurementConfiguration
 
         refFreqValid = ValidateReferenceFrequency(newCfg.numericMeasurementConfiguration.referenceFrequency)
 
-        Dim useBluetoothRefFreqLimits As Boolean
+        Dim useBluetoothRefFreqLimits As Boolean = FindReferenceFrequencyLevelValuesToUse(mBluetoothConfigConnectionState, mBluetoothProfileConfig)
 
         If Not refFreqValid Then
             ' The error gives the range that applies to the current profile, for example 20 to
@@ -1231,8 +1231,8 @@ Friend Class InstrMeasurementConfiguration
             ' Every sub-configuration is written here, whatever settingsId picked above. This
             ' includes sections that were not validated in this call.
             mLevelMeasurementConfiguration.SetConfiguration(newCfg.levelMeasurementConfiguration)
-            ' useBluetoothRefFreqLimits is only computed inside the Level validation block.
-            ' When settingsId selects another measurement, it keeps its False default here.
+            ' useBluetoothRefFreqLimits is computed from the current connection state whatever
+            ' settingsId selects, so the limits are stored with the right type.
             mLevelMeasurementConfiguration.SetMeasurementLimits(newCfg.levelMeasurementLimits, useBluetoothRefFreqLimits)
             mThdPlusNMeasurementConfiguration.SetConfiguration(newCfg.thdPlusNMeasurementConfiguration)
             mThdPlusNMeasurementConfiguration.SetMeasurementLimits(newCfg.thdPlusNMeasurementLimits)
