@@ -615,8 +615,8 @@ Friend Class InstrMeasurementControl
                     ' Dual-channel recordings are two files named after the degraded file. For
                     ' example, out\deg.wav becomes out\deg_L.wav and out\deg_R.wav, and the
                     ' right channel is held in refSamples.
-                    Dim filenameL As String = System.String.Format("{0}\{1}{2}{3}", dir, fn, "_L", ext)
-                    Dim filenameR As String = System.String.Format("{0}\{1}{2}{3}", dir, fn, "_R", ext)
+                    Dim filenameL As String = System.IO.Path.Combine(dir, fn & "_L" & ext)
+                    Dim filenameR As String = System.IO.Path.Combine(dir, fn & "_R" & ext)
                     degSamples = ConvertStringToSingleArray(filenameL & ControlChars.NullChar)
                     refSamples = ConvertStringToSingleArray(filenameR & ControlChars.NullChar)
                 End If
@@ -656,6 +656,7 @@ Friend Class InstrMeasurementControl
             Dim numBytes As Integer = unalignedLevelComponentsL.Length * 4
             Dim buffPtr As IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(numBytes)
             Dim buffPtrR As IntPtr = System.Runtime.InteropServices.Marshal.AllocHGlobal(numBytes)
+            Try
             Dim pesqRet As Integer = 0
             Dim measStatusL As PesqMeasurementStatus = PesqMeasurementStatus.OK
             Dim measStatusR As PesqMeasurementStatus = PesqMeasurementStatus.OK
@@ -757,8 +758,10 @@ Friend Class InstrMeasurementControl
                 End Select
             End If
 
-            System.Runtime.InteropServices.Marshal.FreeHGlobal(buffPtr)
-            System.Runtime.InteropServices.Marshal.FreeHGlobal(buffPtrR)
+            Finally
+                System.Runtime.InteropServices.Marshal.FreeHGlobal(buffPtr)
+                System.Runtime.InteropServices.Marshal.FreeHGlobal(buffPtrR)
+            End Try
 
         Catch ex As AccessViolationException
             returnCode = StatusCode.Failed
