@@ -218,6 +218,7 @@ Partial Public Class MT8855
       If returnStatus <> UsbCmdStatusCode.Success Then
          mCompatibleTestSet = TestSetCompatibilityStatus.Undetermined
          mUsbConnection.HandleCommsFailure()
+         Exit Sub
       End If
       ' The required version is stored from whatever VerMajor, VerMinor and VerRelease hold after
       ' the call.
