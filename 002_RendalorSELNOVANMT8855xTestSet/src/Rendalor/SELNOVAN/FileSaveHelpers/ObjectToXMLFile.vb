@@ -51,9 +51,9 @@ Namespace Global.Rendalor.SELNOVAN.FileSaveHelpers
                 Dim xmls As New XmlSerializer(GetType(T))
                 returnObject = CType(xmls.Deserialize(ms), T)
             Catch ex As InvalidOperationException
-                Throw New Exception(String.Format("Unable to Create a XML Ready object from: {0}", returnObject.ToString), ex)
+                Throw New Exception(String.Format("Unable to Create a XML Ready object from: {0}", GetType(T).ToString), ex)
             Catch ex As SerializationException
-                Throw New Exception(String.Format("Unable to Create a XML Ready object from: {0}", returnObject.ToString), ex)
+                Throw New Exception(String.Format("Unable to Create a XML Ready object from: {0}", GetType(T).ToString), ex)
             End Try
             ' The stream is closed only when deserialising succeeds.
             ms.Close()
