@@ -436,7 +436,7 @@ Friend Class ThdPlusNvsFreqMeasConfiguration
             End If
         Else
             ' Set up for HS/HF
-            minFreq = STOP_HSHF_FREQUENCY_MAX_DEFAULT
+            minFreq = STOP_HSHF_FREQUENCY_MIN_DEFAULT
         End If
 
         mStopFrequency.SetLimits(minFreq, mStopFrequency.UpperLimit)
