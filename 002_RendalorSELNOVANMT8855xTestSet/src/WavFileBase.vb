@@ -326,31 +326,32 @@ Friend MustInherit Class WavFileBase
         osr.Close()
         Return (Status.TooManySamples)
       End If
-      ReDim mSamples(assumedNumSamples - 1)
+      Dim newSamples(assumedNumSamples - 1) As Short
 
       osr.BaseStream.Seek(DATA_CHUNK_AUDIO_DATA_POS, SeekOrigin.Begin)
       Dim i As Integer
       ' Samples keep the file's order, so stereo data stays interleaved left, right, left, right.
       For i = 0 To (assumedNumSamples - 1)
-        mSamples(i) = osr.ReadInt16()
+        newSamples(i) = osr.ReadInt16()
       Next i
 
       osr.Close()
 
       ' These are set only after every sample is read, so a rejected header leaves the earlier
       ' values.
+      mSamples = newSamples
       mNumSamples = assumedNumSamples
       mNumChannels = numChannels
       mSampleRate = fileSampleRate
 
     Catch ex As ObjectDisposedException
-      ' Do nothing.
+      osr.Close()
       Return (Status.InvalidWavFile)
     Catch ex As EndOfStreamException
-      ' Do nothing.
+      osr.Close()
       Return (Status.InvalidWavFile)
     Catch ex As IOException
-      ' Do nothing.
+      osr.Close()
       Return (Status.InvalidWavFile)
     Catch ex As OutOfMemoryException
       ' An allocation failure within the size cap is reported as NotEnoughMemory.
@@ -445,10 +446,17 @@ Friend MustInherit Class WavFileBase
 
       osw.Close()
     Catch ex As ObjectDisposedException
+      osw.Close()
       Return (Status.InvalidWavFile)
     Catch ex As EndOfStreamException
+      osw.Close()
       Return (Status.InvalidWavFile)
     Catch ex As IOException
+      Try
+        osw.Close()
+      Catch closeEx As IOException
+        ' The file handle is still released when the final flush fails.
+      End Try
       Return (Status.InvalidWavFile)
     Catch ex As OutOfMemoryException
       osw.Close()
