@@ -91,6 +91,11 @@ Namespace BluetoothTests
                 Assert.Equal({MT8855.BluetoothConnectionState.ConnectedWithAudio, MT8855.BluetoothConnectionState.Disconnected}, states.ToArray())
                 Assert.Single(instrument.ConnectionHistory)
                 Assert.False(instrument.DutBluetoothInformation.IsValid)
+
+                ' The newest DUT comes first in the history.
+                TestSet.ConnectDut(instrument, TestSet.HEADSET)
+                Assert.True(TestSet.WaitFor(Function() instrument.ConnectionHistory.Count = 2))
+                Assert.Equal({TestSet.HEADSET, TestSet.SPEAKER}, instrument.ConnectionHistory.Select(Function(d) d.address.ToString()))
             Finally
                 instrument.Close()
             End Try

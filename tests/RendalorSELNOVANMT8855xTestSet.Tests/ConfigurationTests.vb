@@ -147,6 +147,8 @@ Public Class ConfigurationTests
             instrument.GetBluetoothProfile(profile)
             cfg.maxInquiryResponses = 5
             cfg.maxInquiryTimeout = 10
+            cfg.connectionTimeout = 10
+            cfg.pagingTimeout = 10
             profile.profileType = BluetoothProfileType.Hfp
             profile.advancedScoConfiguration.dutMicrophoneLevel = 12
             Dim log As String = Sent(instrument, Sub()
@@ -157,7 +159,7 @@ Public Class ConfigurationTests
             Assert.Contains("SetBluetoothProfile 0", log)
             instrument.GetBluetoothConfiguration(back)
             instrument.GetBluetoothProfile(profileBack)
-            Assert.Equal({5, 10}, {CInt(back.maxInquiryResponses), CInt(back.maxInquiryTimeout)})
+            Assert.Equal({5, 10, 10, 10}, {CInt(back.maxInquiryResponses), CInt(back.maxInquiryTimeout), CInt(back.connectionTimeout), CInt(back.pagingTimeout)})
             Assert.Equal(BluetoothProfileType.Hfp, profileBack.profileType)
             Assert.Equal(CByte(12), profileBack.advancedScoConfiguration.dutMicrophoneLevel)
             cfg.maxInquiryResponses = 9
@@ -192,6 +194,18 @@ Public Class ConfigurationTests
             Assert.Equal(StatusCode.InvalidSetting, instrument.ValidateMeasurementConfiguration(cfg, invalid))
 #Enable Warning BC40000
             Assert.Equal({SettingsId.ThdAveragingNumber, SettingsId.ThdAveragingNumber, SettingsId.ThdAveragingNumber}, Ids(invalid))
+
+            ' A list longer than the test set's 201 points and a lower segment that stops before it
+            ' starts are refused, and the stored limits stay as they were.
+            cfg.thdMeasurementConfiguration.averagingNumber = 8
+            cfg.frequencyResponseMeasurementConfiguration.sweepType = FrequencyResponseMeasurementSweepType.List
+            cfg.frequencyResponseMeasurementConfiguration.frequencyList = Enumerable.Repeat(CUShort(1000), 202).ToArray()
+            Dim limits As FrequencyResponseMeasurementLimits = cfg.frequencyResponseMeasurementLimits
+            cfg.frequencyResponseMeasurementLimits.LowerSegment2StartFrequency = limits.LowerSegment2StopFrequency + 1US
+            Assert.Equal(StatusCode.InvalidSetting, instrument.SetMeasurementConfiguration(cfg, invalid))
+            Assert.Equal({SettingsId.FrequencyResponseFrequencyList, SettingsId.FrequencyResponseLowerSegment2StartAndStopFrequency}, Ids(invalid))
+            instrument.GetMeasurementConfiguration(back)
+            Assert.Equal(limits, back.frequencyResponseMeasurementLimits)
         Finally
             instrument.Close()
         End Try

@@ -134,6 +134,11 @@ Namespace FileTests
                 File.WriteAllLines(fileName, {"CALIBRATION DATA", "", "Number of Entries" & vbTab & "2", "100" & vbTab & "1.5", "2x0" & vbTab & "0"})
                 Assert.Equal(MT8855.StatusCode.FileDataCorrupt, instrument.ReadCalibrationFile(fileName, read))
                 Assert.Equal(MT8855.StatusCode.FileDataCorrupt, instrument.SetTestSetConfiguration(cfg, invalid))
+                ' A file that ends early or counts its entries in words is corrupt too.
+                For Each lines As String() In {New String() {"CALIBRATION DATA", ""}, New String() {"CALIBRATION DATA", "", "Number of Entries" & vbTab & "two"}, New String() {"CALIBRATION DATA", "", "Number of Entries" & vbTab & "2", "100" & vbTab & "1.5"}}
+                    File.WriteAllLines(fileName, lines)
+                    Assert.Equal(MT8855.StatusCode.FileDataCorrupt, instrument.ReadCalibrationFile(fileName, read))
+                Next
                 File.WriteAllText(fileName, "CALIBRATION")
                 Assert.Equal(MT8855.StatusCode.FileDataInvalid, instrument.ReadCalibrationFile(fileName, read))
                 cfg.speakerCorrectionEnabled = False

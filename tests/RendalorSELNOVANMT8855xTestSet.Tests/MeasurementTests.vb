@@ -297,6 +297,7 @@ Namespace MeasurementTests
                     Next
                     Assert.Equal(item.Value.Item3, Xml.XmlConvert.ToSingle(node.Value))
                 Next
+                Assert.Equal(StatusCode.FilePathInvalid, instrument.ExportMeasurementResults(Path.Combine(folder, "All.txt"), ExportOptions.All))
             Finally
                 instrument.Close()
                 Directory.Delete(folder, True)
