@@ -726,7 +726,7 @@ Friend Class FreqResponseMeasConfiguration
         End If
 
         'validate frequency list
-        If Not IsNothing(newCfg.frequencyList) AndAlso newCfg.sweepType <> MT8855.FrequencyResponseMeasurementSweepType.Swept AndAlso newCfg.frequencyList.Length > NUM_FREQ_STEPS_MAX_DEFAULT + 1 Then
+        If Not IsNothing(newCfg.frequencyList) AndAlso newCfg.sweepType <> MT8855.FrequencyResponseMeasurementSweepType.Swept AndAlso newCfg.frequencyList.Length > MAX_GRAPH_MEAS_POINTS Then
             invalidList.Add(New MT8855.InvalidSettingInfo(MT8855.SettingsId.FrequencyResponseFrequencyList, MT8855.SettingsStatusCode.NotAllowed, " has too many entries. Try reducing the number of entries.", Nothing))
             allSettingsValid = False
         End If
