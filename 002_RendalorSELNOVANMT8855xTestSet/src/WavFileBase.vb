@@ -190,7 +190,7 @@ Friend MustInherit Class WavFileBase
     Dim audioFormat As UShort
     Dim numChannels As UShort
     Dim fileSampleRate As UInteger
-    Dim chunkSize2 As UShort
+    Dim bitsPerSample As UShort
     Dim assumedNumSamples As UInteger
 
     ' Open the binary file.
@@ -304,8 +304,8 @@ Friend MustInherit Class WavFileBase
 
       osr.BaseStream.Seek(FORMAT_CHUNK_BITS_PER_SAMPLE_POS, SeekOrigin.Begin)
       ' The field at this offset is bits per sample and must be 16 (2 bytes * 8).
-      chunkSize2 = osr.ReadUInt16()
-      If (chunkSize2 <> (BYTES_PER_SAMPLE * 8)) Then
+      bitsPerSample = osr.ReadUInt16()
+      If (bitsPerSample <> (BYTES_PER_SAMPLE * 8)) Then
         osr.Close()
         Return (Status.InvalidWavFile)
       End If
