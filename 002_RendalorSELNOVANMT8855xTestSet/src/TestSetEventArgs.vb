@@ -1,37 +1,37 @@
-''' <summary>
-''' EventArgs discribing a change to the DUT information in the Test Set's DUT list.
-''' </summary>
-Public Class DutBluetoothInfoUpdateEventArgs
-    ''' <summary>
-    ''' Set once in the constructor and exposed read-only, so handlers see the DUT entry as it
-    ''' was raised.
-    ''' </summary>
-    Private mDutBluetoothInformation As MT8855.DutBluetoothInfo
-    Public ReadOnly Property DutBluetoothInformation As MT8855.DutBluetoothInfo
-        Get
-            Return mDutBluetoothInformation
-        End Get
-    End Property
-    Public Sub New(ByVal dutBluetoothInformation As MT8855.DutBluetoothInfo)
-        Me.mDutBluetoothInformation = dutBluetoothInformation
-    End Sub
-End Class
+Imports Rendalor.SELNOVAN.MT8855x.Driver.MT8855xDriverAPI
 
 ''' <summary>
-''' EventArgs discribing a connection request made by the DUT.
+''' Event arguments carrying up to 20 instrument events. Only the first NumEvents entries can be
+''' read.
 ''' </summary>
-Public Class DutInitiatedConnectionRequestEventArgs
-    ''' <summary>
-    ''' Set once in the constructor and exposed read-only, so every handler sees the same
-    ''' address.
-    ''' </summary>
-    Private mDutBluetoothAddress As MT8855.BluetoothAddress
-    Public ReadOnly Property DutBluetoothAddress As MT8855.BluetoothAddress
+Friend Class TestSetEventArgs
+    Inherits EventArgs
+
+    Private mEvents(19) As AudioTestSetEvent
+    Private mNumEvents As Byte
+
+    Default Public ReadOnly Property TestSetEvent(ByVal index As Integer) As AudioTestSetEvent
         Get
-            Return mDutBluetoothAddress
+            If index >= 0 And index < mNumEvents Then
+                Return Me.mEvents(index)
+            Else
+                Throw New System.IndexOutOfRangeException("Event index out of range.")
+            End If
         End Get
     End Property
-    Public Sub New(ByVal dutBluetoothAddress As MT8855.BluetoothAddress)
-        Me.mDutBluetoothAddress = dutBluetoothAddress
+
+    Public ReadOnly Property NumEvents() As Byte
+        Get
+            Return Me.mNumEvents
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' numEvents must not exceed 20 or the length of events, otherwise Array.Copy throws.
+    ''' </summary>
+    Public Sub New(ByVal numEvents As Byte, ByVal events() As AudioTestSetEvent)
+        Me.mNumEvents = numEvents
+        Array.Copy(events, Me.mEvents, Me.mNumEvents)
     End Sub
+
 End Class
