@@ -1061,7 +1061,6 @@ Friend Class InstrMeasurementConfiguration
             ' Limits are checked as Bluetooth ones only for the profile and role cases listed
             ' in FindReferenceFrequencyLevelValuesToUse. In every other case, including no
             ' Bluetooth connection, they are checked as analogue ones.
-
             tempList.Clear()
             If Not mLevelMeasurementConfiguration.ValidateMeasurementLimits(newCfg.levelMeasurementLimits, useBluetoothRefFreqLimits, tempList) Then
                 invalidList.AddRange(tempList)
