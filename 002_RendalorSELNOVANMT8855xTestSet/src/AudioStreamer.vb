@@ -283,7 +283,7 @@ Friend Class AudioStreamer
                 mTxSampleSetActualLength = NUM_SAMPLES_48kHZ_STEREO
             ElseIf (mSampleRate = AudioSampleRate.Stereo_44_1kHz) Then
                 mTxUpsampleRequired = True
-                mTxUpsampleType = SampleRateConversion.SampleConversionType.Convert8kHzTo48kHz
+                mTxUpsampleType = SampleRateConversion.SampleConversionType.Convert44P1kHzTo48kHz
                 mTxSampleSetActualLength = NUM_SAMPLES_48kHZ_STEREO
             Else
                 mTxUpsampleRequired = False

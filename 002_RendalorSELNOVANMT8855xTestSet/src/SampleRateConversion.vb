@@ -4,7 +4,7 @@
 ''' low-pass with a Blackman-windowed sinc cut off at the Nyquist frequency of the lower rate,
 ''' down by M. One object serves one stream: the filter history and the resampling phase carry
 ''' over from each Convert call to the next, so consecutive sets join without a seam. The filter
-''' delays the audio by about 3 ms for the 8 kHz/48 kHz types and 0.6 ms for 48 kHz to 44.1 kHz.
+''' delays the audio by about 3 ms for the 8 kHz/48 kHz types and 0.6 ms between 48 kHz and 44.1 kHz.
 ''' </summary>
 Friend Class SampleRateConversion
 
@@ -18,6 +18,7 @@ Friend Class SampleRateConversion
         Convert48kHzTo8kHzStereo        ' 12 in to 2 out
         Convert48kHzTo8kHzMono          ' 12 in to 1 out, left channel
         Convert48kHzTo44P1kHz           ' stereo to stereo, 160 frames in to 147 out
+        Convert44P1kHzTo48kHz           ' stereo to stereo, 147 frames in to 160 out
         Convert8kHzStereoTo8kHzMono     ' left sample of each pair
     End Enum
 
@@ -58,6 +59,8 @@ Friend Class SampleRateConversion
                 Setup(1, 6, 2, 1)
             Case SampleConversionType.Convert48kHzTo44P1kHz
                 Setup(147, 160, 2, 2)
+            Case SampleConversionType.Convert44P1kHzTo48kHz
+                Setup(160, 147, 2, 2)
             Case SampleConversionType.Convert8kHzStereoTo8kHzMono
                 Setup(1, 1, 2, 1)
         End Select

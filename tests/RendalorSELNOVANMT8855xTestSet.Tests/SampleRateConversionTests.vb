@@ -128,6 +128,15 @@ Namespace SampleRateConversionTests
             Dim tail As Double() = right.Skip(right.Length - 441).ToArray()
             Assert.InRange(Rms(tail), AMPLITUDE / 2 / Math.Sqrt(2) * 0.98, AMPLITUDE / 2 / Math.Sqrt(2) * 1.02)
         End Sub
+
+        <Fact>
+        Public Sub Upsampling44P1kTo48kKeepsFrequencyAndLevel()
+            ' Two sets of 35280 stereo samples in, 38400 out each, as analogue transmit sends them.
+            Dim output As Short() = ConvertInSets(SampleRateConversion.SampleConversionType.Convert44P1kHzTo48kHz, Sine(35280, 44100, 1000.0, 700.0), 35280, 38400)
+
+            AssertTone(Channel(output, 2, 0, 48000), 48000, 1000.0, AMPLITUDE)
+            AssertTone(Channel(output, 2, 1, 48000), 48000, 700.0, AMPLITUDE / 2)
+        End Sub
     End Class
 
 End Namespace
