@@ -1078,26 +1078,28 @@ Friend Class InstrMeasurementResults
         'force test set object property to get value from test set
         Dim measurementConfigurationLimitsEnabled As Boolean = mMeasurementConfiguration.thdPlusNMeasurementConfiguration.limitCheckingEnabled
 
-        mThdPlusNMeasurementResult.enabled = mMeasurementConfiguration.thdPlusNMeasurementEnabled
-        mThdPlusNMeasurementResult.avgComplete = avgComplete
-        If mThdPlusNMeasurementResult.avgCount < mThdPlusNMeasurementResult.avgSize Then
-            mThdPlusNMeasurementResult.avgCount += 1
-        End If
-        mThdPlusNMeasurementResult.stereo = mIsStereoResult
-        mThdPlusNMeasurementResult.resultUnits = mMeasurementConfiguration.thdPlusNMeasurementConfiguration.resultUnits
+        SyncLock mThdPlusNLock
+            mThdPlusNMeasurementResult.enabled = mMeasurementConfiguration.thdPlusNMeasurementEnabled
+            mThdPlusNMeasurementResult.avgComplete = avgComplete
+            If mThdPlusNMeasurementResult.avgCount < mThdPlusNMeasurementResult.avgSize Then
+                mThdPlusNMeasurementResult.avgCount += 1
+            End If
+            mThdPlusNMeasurementResult.stereo = mIsStereoResult
+            mThdPlusNMeasurementResult.resultUnits = mMeasurementConfiguration.thdPlusNMeasurementConfiguration.resultUnits
 
-        mThdPlusNMeasurementResult.leftChannelResult = ConvertThdPlusNMeasurementResult(result(mLeftChannelResult).value)
-        ' THD+N has only an upper limit. The lower bound is disabled and its 0 is never
-        ' compared. Because the check is one-sided, a failure reports Fail, not FailHigh.
-        mThdPlusNMeasurementResult.leftChannelLimitCheckStatus = LimitCheckMeasurementResult(mThdPlusNMeasurementResult.leftChannelResult, _
-                                                                       measurementConfigurationLimitsEnabled, mMeasurementConfiguration.thdPlusNMeasurementLimits.upperLimit, False, CSng(0))
-        If (mIsStereoResult) Then
-            mThdPlusNMeasurementResult.rightChannelResult = ConvertThdPlusNMeasurementResult(result(mRightChannelResult).value)
-            mThdPlusNMeasurementResult.rightChannelLimitCheckStatus = LimitCheckMeasurementResult(mThdPlusNMeasurementResult.rightChannelResult, _
-                                                                       measurementConfigurationLimitsEnabled, mMeasurementConfiguration.thdPlusNMeasurementLimits.upperLimit, False, CSng(0))
-        End If
+            mThdPlusNMeasurementResult.leftChannelResult = ConvertThdPlusNMeasurementResult(result(mLeftChannelResult).value)
+            ' THD+N has only an upper limit. The lower bound is disabled and its 0 is never
+            ' compared. Because the check is one-sided, a failure reports Fail, not FailHigh.
+            mThdPlusNMeasurementResult.leftChannelLimitCheckStatus = LimitCheckMeasurementResult(mThdPlusNMeasurementResult.leftChannelResult, _
+                                                                           measurementConfigurationLimitsEnabled, mMeasurementConfiguration.thdPlusNMeasurementLimits.upperLimit, False, CSng(0))
+            If (mIsStereoResult) Then
+                mThdPlusNMeasurementResult.rightChannelResult = ConvertThdPlusNMeasurementResult(result(mRightChannelResult).value)
+                mThdPlusNMeasurementResult.rightChannelLimitCheckStatus = LimitCheckMeasurementResult(mThdPlusNMeasurementResult.rightChannelResult, _
+                                                                           measurementConfigurationLimitsEnabled, mMeasurementConfiguration.thdPlusNMeasurementLimits.upperLimit, False, CSng(0))
+            End If
 
-        mThdPlusNMeasurementResult.limitCheckStatus = ThdPlusNMeasurementResultLimitCheck(mThdPlusNMeasurementResult)
+            mThdPlusNMeasurementResult.limitCheckStatus = ThdPlusNMeasurementResultLimitCheck(mThdPlusNMeasurementResult)
+        End SyncLock
 
     End Sub
 
