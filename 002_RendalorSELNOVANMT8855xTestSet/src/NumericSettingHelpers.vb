@@ -57,6 +57,11 @@ Friend Class NumericSettingHelpers
         ' Every Byte value is exact as a Double.
         Return CDbl(n)
     End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Function CompareValues(ByVal valueVal1 As Byte, ByVal valueVal2 As Byte) As Integer Implements INumericSettingHelpers(Of Byte).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
+    End Function
 #End Region
 
 #Region "UInt16 Type CoverMe functions"
@@ -120,6 +125,11 @@ Friend Class NumericSettingHelpers
         Return ToDoubleUInt16(n)
     End Function
 
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As UInt16, ByVal valueVal2 As UInt16) As Integer Implements INumericSettingHelpers(Of UInt16).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
+    End Function
+
 #End Region
 
 #Region "UInt32 Type CoverMe Functions"
@@ -175,6 +185,11 @@ Friend Class NumericSettingHelpers
 
     Private Function INumericSettingHelpers_ToDouble(ByVal n As UInt32) As Double Implements INumericSettingHelpers(Of UInt32).ToDouble
         Return ToDoubleUInt32(n)
+    End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As UInt32, ByVal valueVal2 As UInt32) As Integer Implements INumericSettingHelpers(Of UInt32).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
     End Function
 
 #End Region
@@ -237,6 +252,11 @@ Friend Class NumericSettingHelpers
         Return ToDoubleUInt64(n)
     End Function
 
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As UInt64, ByVal valueVal2 As UInt64) As Integer Implements INumericSettingHelpers(Of UInt64).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
+    End Function
+
 #End Region
 
 #Region "Int16 type CoverMe functions"
@@ -296,6 +316,11 @@ Friend Class NumericSettingHelpers
     Private Function INumericSettingHelpers_ToDouble(ByVal n As Int16) As Double Implements INumericSettingHelpers(Of Int16).ToDouble
         Return ToDoubleInt16(n)
     End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As Int16, ByVal valueVal2 As Int16) As Integer Implements INumericSettingHelpers(Of Int16).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
+    End Function
 #End Region
 
 
@@ -352,6 +377,11 @@ Friend Class NumericSettingHelpers
 
     Private Function INumericSettingHelpers_ToDouble(ByVal n As Int32) As Double Implements INumericSettingHelpers(Of Int32).ToDouble
         Return ToDoubleInt32(n)
+    End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As Int32, ByVal valueVal2 As Int32) As Integer Implements INumericSettingHelpers(Of Int32).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
     End Function
 #End Region
 
@@ -413,6 +443,11 @@ Friend Class NumericSettingHelpers
     Private Function INumericSettingHelpers_ToDouble(ByVal n As Single) As Double Implements INumericSettingHelpers(Of Single).ToDouble
         Return ToDoubleSingle(n)
     End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As Single, ByVal valueVal2 As Single) As Integer Implements INumericSettingHelpers(Of Single).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
+    End Function
 #End Region
 
 #Region "Double class Cover Me functions"
@@ -467,6 +502,11 @@ Friend Class NumericSettingHelpers
 
     Private Function INumericSettingHelpers_ToDouble(ByVal n As Double) As Double Implements INumericSettingHelpers(Of Double).ToDouble
         Return ToDoubleDouble(n)
+    End Function
+
+    'Compare 2 Cover Me friendly numbers
+    Private Function INumericSettingHelpers_CompareValues(ByVal valueVal1 As Double, ByVal valueVal2 As Double) As Integer Implements INumericSettingHelpers(Of Double).CompareValues
+        Return valueVal1.CompareTo(valueVal2)
     End Function
 #End Region
 
